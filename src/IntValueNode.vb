@@ -1,5 +1,5 @@
 Friend NotInheritable Class IntValueNode
-    Inherits t
+    Inherits ValueNode
     Private intValue As Integer
 
     Public Sub New()
@@ -11,6 +11,14 @@ Friend NotInheritable Class IntValueNode
 
     Public Sub SetIntValue(ByVal value As Integer)
         Me.intValue = value
+    End Sub
+
+    Public Overrides Function GetValue() As Object
+        Return Me.intValue
+    End Function
+
+    Public Overrides Sub SetValue(ByVal value As Object)
+        Me.intValue = CInt(value)
     End Sub
 
 #Region "Expression"

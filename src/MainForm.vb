@@ -36,7 +36,7 @@ Partial Public NotInheritable Class MainForm
     End Sub
 
     Private Sub MainForm_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
-        AppUtil.TerminateApp = True
+        AppUtil.CancelRequested = True
         Logger.SetGlobalText("", Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         AppStartup.CloseAllDisks()
         Logger.CloseErrorFile()
@@ -118,7 +118,7 @@ Partial Public NotInheritable Class MainForm
                 plotGraphics = Nothing
             End If
 
-            plotBitmap = New Bitmap(PlotBox.Width, PlotBox.Height, Imaging.PixelFormat.Format24bppRgb)
+            plotBitmap = New Bitmap(PlotBox.Width, PlotBox.Height, Imaging.PixelFormat.Format32bppRgb)
             plotGraphics = Graphics.FromImage(plotBitmap)
         End If
     End Sub
@@ -502,8 +502,8 @@ Partial Public NotInheritable Class MainForm
 
     Private Sub InitSpectrum()
         ' The bitmap is rebuilt only on a size change, and the same Graphics is reused otherwise.
-        If spectrumBitmap Is Nothing OrElse (spectrumBitmap.Width <> SpectrumBox.Width) Or (spectrumBitmap.Height <> SpectrumBox.Height) Then
-            spectrumBitmap = New Bitmap(SpectrumBox.Width, SpectrumBox.Height, Imaging.PixelFormat.Format24bppRgb)
+        If spectrumBitmap Is Nothing OrElse (spectrumBitmap.Width <> SpectrumBox.Width) OrElse (spectrumBitmap.Height <> SpectrumBox.Height) Then
+            spectrumBitmap = New Bitmap(SpectrumBox.Width, SpectrumBox.Height, Imaging.PixelFormat.Format32bppRgb)
             spectrumGraphics = Graphics.FromImage(spectrumBitmap)
             spectrumGraphics.SmoothingMode = SmoothingMode.HighQuality
         End If

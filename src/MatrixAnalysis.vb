@@ -356,7 +356,41 @@ Partial Module MatrixAnalysis
             Return sb.ToString()
         End Function
 
+        ''' <summary>
+        ''' Counts, for each drive and each sector of the block at byte offset base that ends one of
+        ''' this table's units, where the match code says the data goes on. For each unit wholly in
+        ''' the block, the drive whose unit scores highest gets one more in its row.
+        ''' </summary>
+        Friend Sub Accumulate(base As Long, values As Integer(), matches As Byte())
+            Dim firstSector As Long = base \ 512L
+            Dim lastOfUnit As Long = AppUtil.civ(Math.Max(firstSector, Start), (Start + Stride - 1L) Mod Stride, Stride)
+            For c As Integer = CInt(lastOfUnit - firstSector) To 65535 Step CInt(Stride)
+                Dim phase As Integer = CInt(GetPhase(firstSector + c))
+                For d As Integer = 0 To CInt(Dimension - 1L)
+                    Dim code As Byte = matches(CInt((d * 65536L + c) * 12L + Level))
+                    If code <> 255 Then Cube(phase, d, code) += 1L
+                Next
+                If c >= Stride - 1L Then
+                    Dim best As Integer = 0
+                    Dim bestScore As Long = CalculateScore(values, CInt(c - Stride + 1L), CInt(Stride))
+                    For d As Integer = 1 To CInt(Dimension - 1L)
+                        Dim score As Long = CalculateScore(values, CInt(d * 65536L + c - Stride + 1L), CInt(Stride))
+                        If score > bestScore Then
+                            bestScore = score
+                            best = d
+                        End If
+                    Next
+                    Rows(CInt(phase Mod ChoiceCount))(best) += 1L
+                End If
+            Next
+        End Sub
+
         Friend Function CalculateScore(values As Integer(), first As Integer, count As Integer) As Long
+            Dim score As Long = 0L
+            For i As Integer = first To first + count - 1
+                score += values(i)
+            Next
+            Return score
         End Function
     End Class
 

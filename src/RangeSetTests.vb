@@ -9,7 +9,7 @@ Module RangeSetTests
         map.Add4(1, 1, 1)
         Trace.Assert(map.GetCount() = 1)
         Dim value As Integer
-        Trace.Assert(map.TryGetElement(1, 2, value))
+        Trace.Assert(map.TryGetElement(1, 1, value))
         Trace.Assert(value = 1)
         map.Add4(2, 1, 2)
         Trace.Assert(map.GetCount() = 2)
@@ -28,7 +28,7 @@ Module RangeSetTests
         Trace.Assert(map.GetCount() = 1)
         Trace.Assert(Not map.TryGetElement(1, 1, value))
         Trace.Assert(Not map.TryGetElement(1, 2, value))
-        map.Remove2(1, 1)
+        map.Remove2(2, 1)
         Trace.Assert(map.GetCount() = 0)
     End Sub
 
@@ -890,16 +890,16 @@ Module RangeSetTests
             Dim index As Integer = Bounds.BinarySearch(value)
             If index >= 0 Then
                 If index Mod 2 = 0 Then
-                    Return New LongRange(Bounds(index), Bounds(index + 1) - Bounds(index))
+                    Return New LongRange(Bounds(index), Bounds(index + 1) - Bounds(index) + 1)
                 Else
-                    Return New LongRange(Bounds(index - 1), Bounds(index) - Bounds(index - 1))
+                    Return New LongRange(Bounds(index - 1), Bounds(index) - Bounds(index - 1) + 1)
                 End If
             Else
                 index = index Xor -1
                 If index Mod 2 = 0 Then
                     Return Nothing
                 Else
-                    Return New LongRange(Bounds(index - 1), Bounds(index) - Bounds(index - 1) - 1)
+                    Return New LongRange(Bounds(index - 1), Bounds(index) - Bounds(index - 1) + 1)
                 End If
             End If
         End Function
@@ -960,9 +960,9 @@ Module RangeSetTests
             End If
             If startIndex >= 0 Then
                 If startIndex Mod 2 <> 0 Then
-                    Return length = 0
+                    Return length <= 1
                 Else
-                    Return endIndex <= Bounds(startIndex + 1)
+                    Return last <= Bounds(startIndex + 1)
                 End If
             Else
                 startIndex = startIndex Xor -1

@@ -1,0 +1,4 @@
+Friend Enum ScaleMode
+    BlocksPerPixel
+    PixelsPerBlock
+End Enum

@@ -1,0 +1,3 @@
+Friend NotInheritable Class TablePanel
+    Inherits TableLayoutPanel
+End Class

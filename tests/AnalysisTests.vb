@@ -1,0 +1,116 @@
+Public Class AnalysisTests
+    <Fact>
+    Public Sub StartButtonFindsTheStripeAndTheMemberOrder()
+        Dim paths As String() = SampleImages.Write(IO.Path.Combine(IO.Path.GetTempPath(), "stripe128"), 3, 128, "stripe", 32)
+        Dim peaks As Integer() = Nothing
+        Dim targets As New List(Of Tuple(Of Long, Long))
+        AppUtil.CancelRequested = False
+        WindowDriver.Run(paths, Sub(window)
+                                    window.StartButton.PerformClick()
+                                    While Not MatrixAnalysis.IsComplete
+                                        Application.DoEvents()
+                                        Threading.Thread.Sleep(50)
+                                    End While
+                                    peaks = Enumerable.Range(0, 2048).OrderByDescending(Function(bucket) MatrixAnalysis.Averages(bucket)).Take(16).ToArray()
+                                    Dim table As MatrixAnalysis.RankTable = MatrixAnalysis.Tables(7, 0, 3)
+                                    For column As Integer = 0 To 2
+                                        Dim row, slot As Long
+                                        table.Locate(0, column, row, slot)
+                                        targets.Add(Tuple.Create(row, slot))
+                                    Next
+                                End Sub)
+        Assert.All(peaks, Sub(bucket) Assert.Equal(0, bucket Mod 128))
+        Assert.Equal({Tuple.Create(0L, 1L), Tuple.Create(0L, 2L), Tuple.Create(1L, 0L)}, targets)
+    End Sub
+
+    ''' <summary>
+    ''' Two drives and a table of units of 4 sectors from sector 2, with two choices.
+    ''' </summary>
+    Private Shared Function NewTable() As MatrixAnalysis.RankTable
+        MatrixAnalysis.Dimension = 2
+        MatrixAnalysis.IndexMap = New List(Of Integer) From {0, 1}
+        Return New MatrixAnalysis.RankTable(2, 2, 2)
+    End Function
+
+    <Fact>
+    Public Sub AccumulateCountsCodesByPhaseFromStart()
+        Dim table As MatrixAnalysis.RankTable = NewTable()
+        Dim values As Integer() = New Integer(2 * 65536 - 1) {}
+        Dim matches As Byte() = Enumerable.Repeat(CByte(255), 2 * 65536 * 12).ToArray()
+        ' Sector 1 lies before Start; sectors 5, 9 and 21 end units 0, 1 and 4.
+        matches(1 * 12 + 2) = 1
+        matches(5 * 12 + 2) = 1
+        matches(9 * 12 + 2) = 100
+        matches((65536 + 21) * 12 + 2) = 100
+        matches(6 * 12 + 2) = 1
+        matches(5 * 12 + 1) = 1
+        table.Accumulate(0, values, matches)
+        Assert.Equal(1, table.Cube(0, 0, 1))
+        Assert.Equal(1, table.Cube(1, 0, 100))
+        Assert.Equal(1, table.Cube(0, 1, 100))
+        Assert.Equal(3, Enumerable.Range(0, 4).Sum(Function(phase) Enumerable.Range(0, 102).Sum(Function(code) table.Cube(phase, 0, code) + table.Cube(phase, 1, code))))
+
+        ' A block that starts at sector 65536 continues the phases: its sector 1 is drive sector
+        ' 65537, the end of unit 16383, phase 3.
+        Dim shifted As Byte() = Enumerable.Repeat(CByte(255), 2 * 65536 * 12).ToArray()
+        shifted(1 * 12 + 2) = 1
+        table.Accumulate(65536L * 512L, values, shifted)
+        Assert.Equal(1, table.Cube(3, 0, 1))
+    End Sub
+
+    <Fact>
+    Public Sub AccumulateGivesEachWholeUnitToTheHighestScoringDrive()
+        Dim table As MatrixAnalysis.RankTable = NewTable()
+        Dim values As Integer() = New Integer(2 * 65536 - 1) {}
+        Dim matches As Byte() = Enumerable.Repeat(CByte(255), 2 * 65536 * 12).ToArray()
+        ' Unit 0 (sectors 2 to 5) goes to drive 1, unit 1 (sectors 6 to 9) to drive 0, and the
+        ' other 16381 units tie, which keeps the lower drive.
+        values(65536 + 3) = 10
+        values(2) = 5
+        values(7) = 10
+        values(65536 + 8) = 5
+        table.Accumulate(0, values, matches)
+        Assert.Equal({1L, 0L}, {table.Rows(0)(1), table.Rows(1)(1)})
+        Assert.Equal(16382L, table.Rows(0)(0) + table.Rows(1)(0))
+    End Sub
+
+    <Fact>
+    Public Sub LocateAndFindBestChoiceMapRecordsToDisplayColumns()
+        Dim table As MatrixAnalysis.RankTable = NewTable()
+        MatrixAnalysis.IndexMap = New List(Of Integer) From {1, 0}
+        table.Cube(0, 1, 0) = 3
+        table.Cube(0, 1, 100) = 5
+        table.Cube(1, 0, 1) = 2
+        table.Rows(1)(1) = 4
+        table.Rows(0)(0) = 1
+        Dim row, slot As Long
+        table.Locate(0, 0, row, slot)
+        Assert.Equal({1L, 1L}, {row, slot})
+        table.Locate(1, 1, row, slot)
+        Assert.Equal({1L, 0L}, {row, slot})
+        Dim choice As Long
+        table.FindBestChoice(0, choice)
+        Assert.Equal(1L, choice)
+        table.FindBestChoice(1, choice)
+        Assert.Equal(0L, choice)
+    End Sub
+
+    <Fact>
+    Public Sub ParallelPassesCallEachIndexOnceWithWorkersBelowTheCount()
+        Dim calls As Integer() = New Integer(999) {}
+        Dim workers As New Concurrent.ConcurrentBag(Of Integer)
+        AppStartup.cmw(10, 1000, Sub(index, worker)
+                                     Threading.Interlocked.Increment(calls(index))
+                                     workers.Add(worker)
+                                 End Sub, AppStartup.ParallelOptions.None)
+        AppStartup.cnc()
+        Assert.Equal(Enumerable.Repeat(0, 10).Concat(Enumerable.Repeat(1, 990)), calls)
+        Assert.All(workers, Sub(worker) Assert.InRange(worker, 0, AppUtil.chf - 1))
+
+        Dim seen As New Concurrent.ConcurrentBag(Of Object)
+        Dim items As New List(Of Object) From {"a", "b", "c"}
+        AppStartup.RunParallel(items, "state", Sub(state, item, worker) seen.Add(state & item), AppStartup.ParallelOptions.None)
+        AppStartup.WaitAll()
+        Assert.Equal({"statea", "stateb", "statec"}, seen.Select(Function(s) CStr(s)).OrderBy(Function(s) s))
+    End Sub
+End Class
