@@ -1013,7 +1013,7 @@ Module RangeSetTests
             Dim rangeEnd As Long
             For i As Integer = 0 To Bounds.Count - 1 Step 2
                 rangeStart = AppUtil.ciw(Bounds(i + 0), residue, modulus)
-                rangeEnd = AppUtil.civ(Bounds(i + 1), residue, modulus)
+                rangeEnd = AppUtil.civ(Bounds(i + 1) + 1, residue, modulus)
                 dilated.AddRange(rangeStart, rangeEnd - rangeStart)
             Next
             Bounds = dilated.Bounds
