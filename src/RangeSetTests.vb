@@ -736,6 +736,10 @@ Module RangeSetTests
                     ' from reading index -1.
                     If startIndex > 0 AndAlso Bounds(startIndex - 1) = first - 1 Then
                         startIndex -= 2
+                    ElseIf length = 1 AndAlso startIndex < Bounds.Count AndAlso Bounds(startIndex) = first + 1 Then
+                        ' A one-value range that touches the next range's start lowers that start.
+                        Bounds(startIndex) = first
+                        Return
                     Else
                         ' Inserting first twice keeps the list even: the first copy becomes the
                         ' new start, and the second is a placeholder that the final RemoveRange

@@ -24,7 +24,7 @@ Friend Module SampleImages
             Dim parity As Integer = If(layout = "parity", CInt(members - 1 - row Mod members), -1)
             Dim unit As Integer = 0
             For m As Integer = 0 To members - 1
-                If m = parity OrElse m >= dataMembers Then Continue For
+                If m = parity OrElse (layout = "mirror" AndAlso m >= dataMembers) Then Continue For
                 FillUnit((row * dataMembers + unit) * unitSectors, unitSectors, units(m))
                 unit += 1
             Next

@@ -63,6 +63,9 @@ Public Class RangeSetRuleTests
         Assert.Equal(4, target.GetCardinality())
         ranges.AddRange(-10, 50)
         Assert.Equal({-10L, 39}, ranges.Bounds)
+        Dim touching As RangeSetTests.RangeSet = Build(8, 10)
+        touching.AddRange(7, 1)
+        Assert.Equal({7L, 10}, touching.Bounds)
         ' A one-value range stores its value twice; either copy may be the one found.
         Dim singles As RangeSetTests.RangeSet = Build(5, 5, 9, 9)
         singles.Remove3(5)
