@@ -114,8 +114,8 @@ Partial Public NotInheritable Class MainForm
     Private Sub InitPlot()
         If plotBitmap Is Nothing OrElse plotBitmap.Width <> PlotBox.Width OrElse plotBitmap.Height <> PlotBox.Height Then
             If plotBitmap IsNot Nothing Then
-                plotBitmap = Nothing
-                plotGraphics = Nothing
+                plotGraphics.Dispose()
+                plotBitmap.Dispose()
             End If
 
             plotBitmap = New Bitmap(PlotBox.Width, PlotBox.Height, Imaging.PixelFormat.Format32bppRgb)
@@ -317,10 +317,16 @@ Partial Public NotInheritable Class MainForm
     End Sub
 
     ''' <summary>
-    ''' IsReady is cleared before Records is emptied so that PaintSpectrum stops drawing from stale
-    ''' data.
+    ''' A running analysis is cancelled and awaited first, since it works on Records, IndexMap and
+    ''' the tables. IsReady is cleared before Records is emptied so that PaintSpectrum stops drawing
+    ''' from stale data.
     ''' </summary>
     Private Sub StartButton_Click(sender As Object, e As EventArgs) Handles StartButton.Click
+        If analysisThread IsNot Nothing AndAlso analysisThread.IsAlive Then
+            AppUtil.CancelRequested = True
+            analysisThread.Join()
+            AppUtil.CancelRequested = False
+        End If
         Logger.SetStatusText(SequenceList.GetStatusText())
         MatrixAnalysis.IsReady = False
         MatrixAnalysis.Records.Clear()
@@ -364,6 +370,8 @@ Partial Public NotInheritable Class MainForm
         SizeUpDown.Value = MatrixAnalysis.Dimension
         MatrixAnalysis.MinDepth = MatrixAnalysis.Dimension
         MainTabs.SelectedTab = ChartPage
+        MatrixAnalysis.IsComplete = False
+        MatrixAnalysis.Progress = 0
         ' The analysis runs on its own thread. The timer, at a 1000 ms interval, repaints and
         ' updates progress while it runs.
         analysisThread = New Thread(AddressOf MatrixAnalysis.RunAnalysis)
@@ -390,14 +398,14 @@ Partial Public NotInheritable Class MainForm
         Next
 
         ' Tabelle auf Anfangszustand bringen:
-        For i As Integer = 0 To CheckLayout.ColumnCount - 1
-            CheckLayout.Controls.Remove(CheckLayout.GetControlFromPosition(i, 0))
+        For i As Integer = 0 To CheckLayout.ColumnStyles.Count - 1
+            CheckLayout.GetControlFromPosition(i, 0)?.Dispose()
 
             ' Rows 1 to 3 hold two-column controls that sit only in even columns.
             If i Mod 2 = 0 Then
-                CheckLayout.Controls.Remove(CheckLayout.GetControlFromPosition(i, 1))
-                CheckLayout.Controls.Remove(CheckLayout.GetControlFromPosition(i, 2))
-                CheckLayout.Controls.Remove(CheckLayout.GetControlFromPosition(i, 3))
+                CheckLayout.GetControlFromPosition(i, 1)?.Dispose()
+                CheckLayout.GetControlFromPosition(i, 2)?.Dispose()
+                CheckLayout.GetControlFromPosition(i, 3)?.Dispose()
             End If
         Next
 
@@ -503,6 +511,10 @@ Partial Public NotInheritable Class MainForm
     Private Sub InitSpectrum()
         ' The bitmap is rebuilt only on a size change, and the same Graphics is reused otherwise.
         If spectrumBitmap Is Nothing OrElse (spectrumBitmap.Width <> SpectrumBox.Width) OrElse (spectrumBitmap.Height <> SpectrumBox.Height) Then
+            If spectrumBitmap IsNot Nothing Then
+                spectrumGraphics.Dispose()
+                spectrumBitmap.Dispose()
+            End If
             spectrumBitmap = New Bitmap(SpectrumBox.Width, SpectrumBox.Height, Imaging.PixelFormat.Format32bppRgb)
             spectrumGraphics = Graphics.FromImage(spectrumBitmap)
             spectrumGraphics.SmoothingMode = SmoothingMode.HighQuality
@@ -895,8 +907,8 @@ Partial Public NotInheritable Class MainForm
 
                 Select Case plotScale
                     Case ScaleMode.BlocksPerPixel
-                        ' One pixel covers scaleFactor blocks. Subtracting half a pixel's worth
-                        ' below moves the choice toward the middle of that span.
+                        ' One pixel covers scaleFactor blocks. Adding half a pixel's worth below
+                        ' moves the choice toward the middle of that span.
                         block = (e.Location.X - plotOffset) * scaleFactor
                     Case ScaleMode.PixelsPerBlock
                         block = (e.Location.X - plotOffset) \ scaleFactor
@@ -905,11 +917,11 @@ Partial Public NotInheritable Class MainForm
                 End Select
 
                 If scaleFactor > 1 AndAlso plotScale = ScaleMode.BlocksPerPixel Then
-                    block -= scaleFactor \ 2
+                    block += scaleFactor \ 2
                 End If
 
-                ' 2048 is the largest number of blocks the plot can show.
-                If block >= 0 AndAlso block < 2048 Then
+                ' Only the blocks that the plot shows can be chosen.
+                If block >= 0 AndAlso block < 2 ^ (11 - RangeEndBox.SelectedIndex) Then
                     zoomBlock = block
                 End If
             End If
@@ -967,9 +979,9 @@ Partial Public NotInheritable Class MainForm
 
             If OffsetUpDown.Value >= MatrixAnalysis.WindowSize Then
                 OffsetUpDown.Value = OffsetUpDown.Value Mod MatrixAnalysis.WindowSize
-                OffsetUpDown.Maximum = MatrixAnalysis.WindowSize
                 MatrixAnalysis.BaseOffset = Convert.ToInt64(OffsetUpDown.Value)
             End If
+            OffsetUpDown.Maximum = MatrixAnalysis.WindowSize
 
             RedrawAll()
         Catch ex As IndexOutOfRangeException

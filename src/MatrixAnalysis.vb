@@ -60,6 +60,7 @@ Partial Module MatrixAnalysis
         Dim report As ReportWriter
         Dim counts As List(Of Long)
         Dim lastBlock As Long
+        Dim previousBase As Long = -1L
         Dim ratio As Double
         Dim startTime As DateTime = Now
 
@@ -147,9 +148,10 @@ Partial Module MatrixAnalysis
 
             For i As Integer = 0 To diskIndices.Count - 1
                 histogram = histograms(i)
-                ' This links to the last sector value kept from the previous pass. The block at
-                ' offset 0 has no previous value, so it is skipped.
-                If CurrentBase > 0L Then
+                ' This links to the last sector value kept from the previous pass, but only when
+                ' that pass read the block just before this one. The block at offset 0 has no
+                ' previous block, so it is skipped.
+                If CurrentBase - 33554432L = previousBase Then
                     histogram(0) += Math.Abs(mSectorValues(CInt(i * 65536L)) - lastValues(i))
                 End If
                 For pos As Integer = CInt(i * 65536L + 1L) To CInt((i + 1) * 65536L - 1L)
@@ -161,6 +163,7 @@ Partial Module MatrixAnalysis
                 Next
                 lastValues(i) = mSectorValues(CInt((i + 1) * 65536L - 1L))
             Next
+            previousBase = CurrentBase
             totalSamples += Dimension * 65536L
 
             ' Averages is rebuilt inside Gate, so code holding the same lock never sees a partly

@@ -4,13 +4,17 @@ Public Class AnalysisTests
         Dim paths As String() = SampleImages.Write(IO.Path.Combine(IO.Path.GetTempPath(), "stripe128"), 3, 128, "stripe", 32)
         Dim peaks As Integer() = Nothing
         Dim targets As New List(Of Tuple(Of Long, Long))
+        Dim progress As Long
+        Dim controls As Integer
         AppUtil.CancelRequested = False
         WindowDriver.Run(paths, Sub(window)
+                                    ' A second start while the first analysis runs replaces it.
                                     window.StartButton.PerformClick()
-                                    While Not MatrixAnalysis.IsComplete
-                                        Application.DoEvents()
-                                        Threading.Thread.Sleep(50)
-                                    End While
+                                    window.MainTabs.SelectedTab = window.SetupPage
+                                    window.StartButton.PerformClick()
+                                    AwaitAnalysis()
+                                    progress = MatrixAnalysis.Progress
+                                    controls = window.CheckLayout.Controls.Count
                                     peaks = Enumerable.Range(0, 2048).OrderByDescending(Function(bucket) MatrixAnalysis.Averages(bucket)).Take(16).ToArray()
                                     Dim table As MatrixAnalysis.RankTable = MatrixAnalysis.Tables(7, 0, 3)
                                     For column As Integer = 0 To 2
@@ -21,6 +25,49 @@ Public Class AnalysisTests
                                 End Sub)
         Assert.All(peaks, Sub(bucket) Assert.Equal(0, bucket Mod 128))
         Assert.Equal({Tuple.Create(0L, 1L), Tuple.Create(0L, 2L), Tuple.Create(1L, 0L)}, targets)
+        Assert.Equal(MatrixAnalysis.MinMetric, progress)
+        ' Each drive has two buttons, two labels and a check box above the spectrum.
+        Assert.Equal(3 * 5 + 1, controls)
+    End Sub
+
+    Private Shared Sub AwaitAnalysis()
+        While Not MatrixAnalysis.IsComplete
+            Application.DoEvents()
+            Threading.Thread.Sleep(50)
+        End While
+    End Sub
+
+    ''' <summary>
+    ''' Two drives of four blocks of zero sectors. The two sectors on each side of the boundary
+    ''' before block b hold the same bytes, with 2 ^ b values, so only the link from block b - 1
+    ''' adds nothing to bucket 0; the blocks are read in random order.
+    ''' </summary>
+    <Fact>
+    Public Sub BucketZeroLinksABlockOnlyToTheBlockReadJustBeforeIt()
+        Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "boundaries")
+        IO.Directory.CreateDirectory(folder)
+        Dim paths As String() = {IO.Path.Combine(folder, "member1.img"), IO.Path.Combine(folder, "member2.img")}
+        For Each path As String In paths
+            Using file As New IO.FileStream(path, IO.FileMode.Create)
+                file.SetLength(4 * 33554432L)
+                For block As Integer = 1 To 3
+                    Dim values As Integer = 1 << block
+                    Dim sector As Byte() = Enumerable.Range(0, 512).Select(Function(p) CByte(p Mod values)).ToArray()
+                    file.Position = block * 33554432L - 512
+                    file.Write(sector, 0, 512)
+                    file.Write(sector, 0, 512)
+                Next
+            End Using
+        Next
+        Dim averages As Double() = Nothing
+        AppUtil.CancelRequested = False
+        WindowDriver.Run(paths, Sub(window)
+                                    window.StartButton.PerformClick()
+                                    AwaitAnalysis()
+                                    averages = MatrixAnalysis.Averages.ToArray()
+                                End Sub)
+        Assert.Equal(0.0, averages(0))
+        Assert.True(averages(1) > 0)
     End Sub
 
     ''' <summary>
