@@ -1,10 +1,10 @@
 ''' <summary>
-''' Reads values from a bz stream. Strings use a 7-bit length prefix. The multi-byte number readers
+''' Reads values from a stream. Strings use a 7-bit length prefix. The multi-byte number readers
 ''' each use their own byte order, noted at each method.
 ''' </summary>
 Friend NotInheritable Class PrimitiveReader
     Implements System.IDisposable
-    Private currentMemoryStream As bz
+    Private currentStream As IO.Stream
     Private dataBuffer As Byte()
     Private decoder As Text.Decoder
     Private byteBuffer As Byte()
@@ -17,26 +17,26 @@ Friend NotInheritable Class PrimitiveReader
     Private baseStream As IO.MemoryStream
     Private baseReader As IO.BinaryReader
 
-    Public Sub New(ByVal memoryStream As bz)
-        Me.New(memoryStream, New Text.UTF8Encoding())
+    Public Sub New(ByVal stream As IO.Stream)
+        Me.New(stream, New Text.UTF8Encoding())
     End Sub
 
     ''' <summary>
-    ''' Both arguments are required and kt() must be True. dataBuffer is at least 16 bytes so that
-    ''' FillBuffer(16) in ReadDecimal fits. charBuffer holds the most characters 128 bytes can
-    ''' decode to.
+    ''' Both arguments are required and the stream must be readable. dataBuffer is at least 16 bytes
+    ''' so that FillBuffer(16) in ReadDecimal fits. charBuffer holds the most characters 128 bytes
+    ''' can decode to.
     ''' </summary>
-    Private Sub New(ByVal memoryStream As bz, ByVal encoding As Text.Encoding)
-        If memoryStream Is Nothing Then
+    Private Sub New(ByVal stream As IO.Stream, ByVal encoding As Text.Encoding)
+        If stream Is Nothing Then
             Throw New ArgumentNullException()
         End If
         If encoding Is Nothing Then
             Throw New ArgumentNullException()
         End If
-        If Not memoryStream.kt() Then
+        If Not stream.CanRead Then
             Throw New ArgumentException()
         End If
-        currentMemoryStream = memoryStream
+        currentStream = stream
         decoder = encoding.GetDecoder()
         maxCharsPerBuffer = encoding.GetMaxCharCount(128)
         Dim bufferSize As Integer = encoding.GetMaxByteCount(1)
@@ -47,11 +47,11 @@ Friend NotInheritable Class PrimitiveReader
         charBuffer = Nothing
         byteBuffer = Nothing
         isUnicode = TypeOf encoding Is Text.UnicodeEncoding
-        isFastStream = TypeOf currentMemoryStream Is bf
+        isFastStream = TypeOf currentStream Is ByteArrayStream
     End Sub
 
-    Public Function GetStream() As bz
-        Return currentMemoryStream
+    Public Function GetStream() As IO.Stream
+        Return currentStream
     End Function
 
     Public Sub Close()
@@ -59,18 +59,18 @@ Friend NotInheritable Class PrimitiveReader
     End Sub
 
     ''' <summary>
-    ''' The field is cleared before arw is called, so a repeated Close or Dispose finds Nothing and
-    ''' calls arw only once. Every later read fails in EnsureOpen.
+    ''' The field is cleared before the stream is closed, so a repeated Close or Dispose finds Nothing
+    ''' and closes it only once. Every later read fails in EnsureOpen.
     ''' </summary>
     Private Sub ReleaseResources(ByVal disposing As Boolean)
         If disposing Then
-            Dim stream As bz = currentMemoryStream
-            currentMemoryStream = Nothing
+            Dim stream As IO.Stream = currentStream
+            currentStream = Nothing
             If stream IsNot Nothing Then
-                stream.arw()
+                stream.Close()
             End If
         End If
-        currentMemoryStream = Nothing
+        currentStream = Nothing
         dataBuffer = Nothing
         decoder = Nothing
         byteBuffer = Nothing
@@ -83,17 +83,17 @@ Friend NotInheritable Class PrimitiveReader
     End Sub
 
     ''' <summary>
-    ''' Returns -1 when ku() is False. Otherwise it reads one character and restores the position
-    ''' saved from ky(), so the stream does not advance.
+    ''' Returns -1 when the stream can't seek. Otherwise it reads one character and restores the
+    ''' position saved before, so the stream does not advance.
     ''' </summary>
     Public Function PeekChar() As Integer
         EnsureOpen()
-        If Not currentMemoryStream.ku() Then
+        If Not currentStream.CanSeek Then
             Return -1
         End If
-        Dim currentPosition As Long = currentMemoryStream.ky()
+        Dim currentPosition As Long = currentStream.Position
         Dim charValue As Integer = ReadCharCode()
-        currentMemoryStream.kz(currentPosition)
+        currentStream.Position = currentPosition
         Return charValue
     End Function
 
@@ -110,8 +110,8 @@ Friend NotInheritable Class PrimitiveReader
 
     Public Function ReadByte() As Byte
         EnsureOpen()
-        Dim value As Integer = currentMemoryStream.agg()
-        ' agg returns -1 at the end of the stream.
+        Dim value As Integer = currentStream.ReadByte()
+        ' ReadByte returns -1 at the end of the stream.
         If value = -1 Then
             Throw New Exception()
         End If
@@ -177,7 +177,7 @@ Friend NotInheritable Class PrimitiveReader
             If totalBytes > 128 Then
                 totalBytes = 128
             End If
-            Dim bytesRead As Integer = currentMemoryStream.lc(byteBuffer, 0,
+            Dim bytesRead As Integer = currentStream.Read(byteBuffer, 0,
                 totalBytes)
             ' Zero bytes read means the stream ended before the stated length.
             If bytesRead = 0 Then
@@ -234,22 +234,22 @@ Friend NotInheritable Class PrimitiveReader
             If totalBytes > 128 Then
                 totalBytes = 128
             End If
-            ' bf streams decode from the buffer aga() returns, starting at the position agc()
-            ' gave, for the byte count agd returns.
+            ' A ByteArrayStream decodes from its own buffer, starting at the position it gave,
+            ' for the byte count that Skip returns.
             If isFastStream Then
-                Dim fastStream As bf = DirectCast(currentMemoryStream,
-                    bf)
-                Dim position As Integer = fastStream.agc()
-                totalBytes = fastStream.agd(totalBytes)
+                Dim fastStream As ByteArrayStream = DirectCast(currentStream,
+                    ByteArrayStream)
+                Dim position As Integer = fastStream.GetPosition()
+                totalBytes = fastStream.Skip(totalBytes)
                 ' When the stream runs out early, the number of characters actually stored is
                 ' returned instead of count.
                 If totalBytes = 0 Then
                     Return count - totalCount
                 End If
-                i = decoder.GetChars(fastStream.aga(), position, totalBytes,
+                i = decoder.GetChars(fastStream.GetBuffer(), position, totalBytes,
                                      chars, index)
             Else
-                totalBytes = currentMemoryStream.lc(byteBuffer, 0, totalBytes)
+                totalBytes = currentStream.Read(byteBuffer, 0, totalBytes)
                 If totalBytes = 0 Then
                     Return count - totalCount
                 End If
@@ -271,8 +271,8 @@ Friend NotInheritable Class PrimitiveReader
         Dim byteCount As Integer = 0
         Dim currentPosition As Long
         currentPosition = 0L
-        If currentMemoryStream.ku() Then
-            currentPosition = currentMemoryStream.ky()
+        If currentStream.CanSeek Then
+            currentPosition = currentStream.Position
         End If
         If byteBuffer Is Nothing Then
             byteBuffer = New Byte(127) {}
@@ -288,7 +288,7 @@ Friend NotInheritable Class PrimitiveReader
             Else
                 byteCount = 1
             End If
-            Dim value As Integer = currentMemoryStream.agg()
+            Dim value As Integer = currentStream.ReadByte()
             byteBuffer(0) = CByte(value And &HFF)
             ' End of stream before any byte gives -1. For Unicode, a lone first byte is still
             ' decoded.
@@ -296,7 +296,7 @@ Friend NotInheritable Class PrimitiveReader
                 byteCount = 0
             End If
             If byteCount = 2 Then
-                value = currentMemoryStream.agg()
+                value = currentStream.ReadByte()
                 byteBuffer(1) = CByte(value And &HFF)
                 If value = -1 Then
                     byteCount = 1
@@ -310,10 +310,10 @@ Friend NotInheritable Class PrimitiveReader
                                        0)
             Catch
                 ' On a decode error, the distance back to the position saved on entry is passed to
-                ' ld before the exception is rethrown.
-                If currentMemoryStream.ku() Then
-                    currentMemoryStream.ld(currentPosition - currentMemoryStream.ky(),
-                                           1)
+                ' Seek before the exception is rethrown.
+                If currentStream.CanSeek Then
+                    currentStream.Seek(currentPosition - currentStream.Position,
+                                       IO.SeekOrigin.Current)
                 End If
                 Throw
             End Try
@@ -360,12 +360,12 @@ Friend NotInheritable Class PrimitiveReader
             Throw New ArgumentException()
         End If
         EnsureOpen()
-        ' A single lc call, so the result can be smaller than count.
-        Return currentMemoryStream.lc(buffer, index, count)
+        ' A single Read call, so the result can be smaller than count.
+        Return currentStream.Read(buffer, index, count)
     End Function
 
     Private Sub EnsureOpen()
-        If currentMemoryStream Is Nothing Then
+        If currentStream Is Nothing Then
             Throw New Exception()
         End If
     End Sub
@@ -378,9 +378,9 @@ Friend NotInheritable Class PrimitiveReader
         Dim result As Byte() = New Byte(count - 1) {}
         Dim numRead As Integer = 0
         Do
-            ' lc may return fewer bytes than asked for, so this loops until count is filled or a
+            ' Read may return fewer bytes than asked for, so this loops until count is filled or a
             ' read returns zero.
-            Dim n As Integer = currentMemoryStream.lc(result,
+            Dim n As Integer = currentStream.Read(result,
                 numRead,
                 count)
             If n = 0 Then
@@ -408,14 +408,14 @@ Friend NotInheritable Class PrimitiveReader
         Dim offset As Integer = 0
         Dim num2 As Integer = 0
         If numBytes = 1 Then
-            num2 = currentMemoryStream.agg()
+            num2 = currentStream.ReadByte()
             If num2 = -1 Then
                 Throw New Exception()
             End If
             dataBuffer(0) = CByte(num2)
         Else
             Do
-                num2 = currentMemoryStream.lc(dataBuffer, offset,
+                num2 = currentStream.Read(dataBuffer, offset,
                     numBytes - offset)
                 If num2 = 0 Then
                     Throw New Exception()
@@ -443,10 +443,10 @@ Friend NotInheritable Class PrimitiveReader
     End Function
 
     Public Function ReadInt32() As Integer
-        ' bf streams are read through agk and skip the byte order below.
+        ' A ByteArrayStream reads little-endian itself, without the byte order below.
         If Me.isFastStream Then
-            Return DirectCast(currentMemoryStream,
-                bf).agk()
+            Return DirectCast(currentStream,
+                ByteArrayStream).ReadInt32()
         End If
 
         ' Stream bytes 0..3 land in bits 8-15, 16-23, 24-31 and 0-7, so 01 02 03 04 give
@@ -506,7 +506,7 @@ Friend NotInheritable Class PrimitiveReader
         Return bytes
     End Function
 
-    Public Function ReadSingle2() As Single
+    Public Function ReadSingle() As Single
         FillBuffer(4)
         Dim num As Byte() = dataBuffer
         Dim bytes As Byte() = GetScratchBytes()
@@ -518,7 +518,7 @@ Friend NotInheritable Class PrimitiveReader
         Return GetScratchReader(bytes).ReadSingle()
     End Function
 
-    Public Function ReadDouble2() As Double
+    Public Function ReadDouble() As Double
         FillBuffer(8)
         Dim num As Byte() = dataBuffer
         Dim bytes As Byte() = GetScratchBytes()

@@ -1,5 +1,5 @@
 ''' <summary>
-''' PrimitiveReader over a bf (byte array) and over a bz on a temp file.
+''' PrimitiveReader over a ByteArrayStream and over a FileStream on a temp file.
 ''' </summary>
 Public Class ReaderTests
     ' Stream byte j of a Single, Double or Decimal holds byte positions(j) of its value layout.
@@ -15,7 +15,7 @@ Public Class ReaderTests
         Dim path As String = IO.Path.GetTempFileName()
         Try
             IO.File.WriteAllBytes(path, data)
-            Dim reader As New PrimitiveReader(New bz(New IO.FileStream(path, IO.FileMode.Open, IO.FileAccess.Read)))
+            Dim reader As New PrimitiveReader(New IO.FileStream(path, IO.FileMode.Open, IO.FileAccess.Read))
             Try
                 check(reader)
             Finally
@@ -51,8 +51,8 @@ Public Class ReaderTests
                 Assert.False(reader.ReadBoolean())
                 Assert.Equal(CSByte(-56), reader.ReadSByte())
                 Assert.Equal(CByte(7), reader.ReadByte())
-                Assert.Equal(1.5F, reader.ReadSingle2())
-                Assert.Equal(-2.25R, reader.ReadDouble2())
+                Assert.Equal(1.5F, reader.ReadSingle())
+                Assert.Equal(-2.25R, reader.ReadDouble())
                 Assert.Equal(decimalValue, reader.ReadDecimal())
                 ' One byte left: a two-byte read runs out of data and throws.
                 Assert.ThrowsAny(Of Exception)(Function() reader.ReadInt16())
@@ -91,7 +91,7 @@ Public Class ReaderTests
         Dim data As New List(Of Byte) From {&H1, &H2, &H3, &HF4}
         data.AddRange(System.Text.Encoding.UTF8.GetBytes("añ€"))
         data.AddRange({&H5, &H6, &H7})
-        Dim reader As New PrimitiveReader(New bf(data.ToArray()))
+        Dim reader As New PrimitiveReader(New ByteArrayStream(data.ToArray()))
         Assert.Equal(&HF4030201, reader.ReadInt32())
         Dim chars(3) As Char
         Assert.Equal(3, reader.ReadCharsInto(chars, 1, 3))
@@ -105,10 +105,10 @@ Public Class ReaderTests
     <Fact>
     Public Sub BrokenLengthsAndShortDataAreReported()
         ' A length prefix may take at most five bytes.
-        Assert.Throws(Of FormatException)(Function() New PrimitiveReader(New bf({&HFF, &HFF, &HFF, &HFF, &HFF, &H1})).ReadString())
+        Assert.Throws(Of FormatException)(Function() New PrimitiveReader(New ByteArrayStream({&HFF, &HFF, &HFF, &HFF, &HFF, &H1})).ReadString())
         ' The prefix promises ten bytes, but only three follow.
-        Assert.ThrowsAny(Of Exception)(Function() New PrimitiveReader(New bf({&HA, &H61, &H62, &H63})).ReadString())
-        Dim reader As New PrimitiveReader(New bf({&H1, &H2, &H3, &H4, &H5}))
+        Assert.ThrowsAny(Of Exception)(Function() New PrimitiveReader(New ByteArrayStream({&HA, &H61, &H62, &H63})).ReadString())
+        Dim reader As New PrimitiveReader(New ByteArrayStream({&H1, &H2, &H3, &H4, &H5}))
         Dim bytes(3) As Byte
         Assert.Equal(2, reader.ReadBytesInto(bytes, 2, 2))
         Assert.Equal({CByte(0), CByte(0), CByte(1), CByte(2)}, bytes)
@@ -119,7 +119,7 @@ Public Class ReaderTests
     <Fact>
     Public Sub CloseDisposesTheStreamOnceAndLaterReadsFail()
         Dim stream As New CountingStream({&H1, &H2, &H3})
-        Dim reader As New PrimitiveReader(New bz(stream))
+        Dim reader As New PrimitiveReader(stream)
         reader.Close()
         reader.Close()
         DirectCast(reader, IDisposable).Dispose()
