@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Opens and closes the drives, and runs the program's parallel passes: a pass spreads its calls
-''' over AppUtil.chf workers, and each call learns the number of the worker that runs it.
+''' over AppUtil.WorkerCount workers, and each call learns the number of the worker that runs it.
 ''' </summary>
 Friend Module AppStartup
     Friend Enum ParallelOptions
@@ -53,18 +53,14 @@ Friend Module AppStartup
     ''' <summary>
     ''' Calls body for each index from first to last - 1.
     ''' </summary>
-    Friend Sub cmw(ByVal first As Integer, ByVal last As Integer, ByVal body As Action(Of Integer, Integer), ByVal options As ParallelOptions)
+    Friend Sub RunParallelFor(ByVal first As Integer, ByVal last As Integer, ByVal body As Action(Of Integer, Integer), ByVal options As ParallelOptions)
         Start(last - first, Sub(index, worker) body(first + index, worker))
-    End Sub
-
-    Friend Sub cnc()
-        WaitAll()
     End Sub
 
     Private Sub Start(ByVal count As Integer, ByVal body As Action(Of Integer, Integer))
         Dim nextIndex As Integer = -1
-        workers = New Threading.Thread(AppUtil.chf - 1) {}
-        For w As Integer = 0 To AppUtil.chf - 1
+        workers = New Threading.Thread(AppUtil.WorkerCount - 1) {}
+        For w As Integer = 0 To AppUtil.WorkerCount - 1
             Dim worker As Integer = w
             workers(w) = New Threading.Thread(
                 Sub()

@@ -2,7 +2,7 @@ Friend Module AppUtil
     ''' <summary>
     ''' The number of workers of the parallel passes, one for each processor.
     ''' </summary>
-    Friend ReadOnly chf As Integer = Environment.ProcessorCount
+    Friend ReadOnly WorkerCount As Integer = Environment.ProcessorCount
 
     ''' <summary>
     ''' Set when the window closes; the analysis loop stops at its next check.
@@ -14,7 +14,7 @@ Friend Module AppUtil
     ''' <summary>
     ''' The number of worker threads that the thread pool keeps ready.
     ''' </summary>
-    Friend Function chg() As Integer
+    Friend Function GetMinWorkerThreads() As Integer
         Dim workerThreads, ioThreads As Integer
         Threading.ThreadPool.GetMinThreads(workerThreads, ioThreads)
         Return workerThreads
@@ -46,7 +46,7 @@ Friend Module AppUtil
     ''' <summary>
     ''' The smallest number not below value that leaves residue modulo modulus.
     ''' </summary>
-    Friend Function civ(ByVal value As Long, ByVal residue As Long, ByVal modulus As Long) As Long
+    Friend Function RoundUpToResidue(ByVal value As Long, ByVal residue As Long, ByVal modulus As Long) As Long
         Dim shortfall As Long = ((residue - value) Mod modulus + modulus) Mod modulus
         Return value + shortfall
     End Function
@@ -54,12 +54,12 @@ Friend Module AppUtil
     ''' <summary>
     ''' The largest number not above value that leaves residue modulo modulus.
     ''' </summary>
-    Friend Function ciw(ByVal value As Long, ByVal residue As Long, ByVal modulus As Long) As Long
+    Friend Function RoundDownToResidue(ByVal value As Long, ByVal residue As Long, ByVal modulus As Long) As Long
         Dim excess As Long = ((value - residue) Mod modulus + modulus) Mod modulus
         Return value - excess
     End Function
 
-    Friend Sub cjs(ByVal source As List(Of Long), ByVal target As List(Of Long))
+    Friend Sub CopyList(ByVal source As List(Of Long), ByVal target As List(Of Long))
         target.Clear()
         target.AddRange(source)
     End Sub

@@ -27,13 +27,13 @@ Friend Module EntropyTables
     End Sub
 
     ''' <summary>
-    ''' One histogram and one neighbour buffer per worker, so worker indexes must stay below chf.
-    ''' Each buffer holds 2 × Dimension entries, so Dimension may not exceed 150.
+    ''' One histogram and one neighbour buffer per worker, so worker indexes must stay below
+    ''' WorkerCount. Each buffer holds 2 × Dimension entries, so Dimension may not exceed 150.
     ''' </summary>
     Friend Sub InitTables()
-        histograms = New Integer(AppUtil.chf - 1)() {}
-        neighbourBuffers = New Integer(AppUtil.chf - 1)() {}
-        For num1 = 0 To AppUtil.chf - 1
+        histograms = New Integer(AppUtil.WorkerCount - 1)() {}
+        neighbourBuffers = New Integer(AppUtil.WorkerCount - 1)() {}
+        For num1 = 0 To AppUtil.WorkerCount - 1
             histograms(num1) = New Integer(255) {}
             neighbourBuffers(num1) = New Integer(299) {}
         Next
@@ -188,11 +188,11 @@ Friend Module EntropyTables
         entropyValues = entropies
         duplicateCounts = duplicates
         nonEmptyCounts = nonEmpty
-        AppStartup.cmw(0, 65536, AddressOf ComputeColumnEntropy, AppStartup.ParallelOptions.None)
-        AppStartup.cnc()
+        AppStartup.RunParallelFor(0, 65536, AddressOf ComputeColumnEntropy, AppStartup.ParallelOptions.None)
+        AppStartup.WaitAll()
         matchTable = matches
-        AppStartup.cmw(0, 65535, AddressOf ComputeNeighbourMatches, AppStartup.ParallelOptions.None)
-        AppStartup.cnc()
+        AppStartup.RunParallelFor(0, 65535, AddressOf ComputeNeighbourMatches, AppStartup.ParallelOptions.None)
+        AppStartup.WaitAll()
 
         For row = 0 To CInt(MatrixAnalysis.Dimension - 1)
             rowTotals(row) += nonEmpty(row)

@@ -366,7 +366,7 @@ Partial Module MatrixAnalysis
         ''' </summary>
         Friend Sub Accumulate(base As Long, values As Integer(), matches As Byte())
             Dim firstSector As Long = base \ 512L
-            Dim lastOfUnit As Long = AppUtil.civ(Math.Max(firstSector, Start), (Start + Stride - 1L) Mod Stride, Stride)
+            Dim lastOfUnit As Long = AppUtil.RoundUpToResidue(Math.Max(firstSector, Start), (Start + Stride - 1L) Mod Stride, Stride)
             For c As Integer = CInt(lastOfUnit - firstSector) To 65535 Step CInt(Stride)
                 Dim phase As Integer = CInt(GetPhase(firstSector + c))
                 For d As Integer = 0 To CInt(Dimension - 1L)

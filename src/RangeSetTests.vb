@@ -202,9 +202,9 @@ Module RangeSetTests
         Private ReadOnly _capacities() As Integer = {}
         Friend Sub New(ByVal stripeCount As Integer)
             If stripeCount = -1 Then
-                ' With -1, the stripe count is half the smaller of AppUtil.chf and AppUtil.chg,
-                ' never below 1. For example, 8 and 6 give 3.
-                Dim halfCount As Integer = Math.Min(AppUtil.chf \ 2, AppUtil.chg \ 2)
+                ' With -1, the stripe count is half the smaller of AppUtil.WorkerCount and
+                ' AppUtil.GetMinWorkerThreads, never below 1. For example, 8 and 6 give 3.
+                Dim halfCount As Integer = Math.Min(AppUtil.WorkerCount \ 2, AppUtil.GetMinWorkerThreads \ 2)
                 _stripeCount = Math.Max(halfCount, 1)
             Else
                 _stripeCount = stripeCount
@@ -950,7 +950,7 @@ Module RangeSetTests
             Return copy
         End Function
         Friend Sub CopyTo2(ByVal target As RangeSet)
-            AppUtil.cjs(Bounds, target.Bounds)
+            AppUtil.CopyList(Bounds, target.Bounds)
             target._cardinality = -1
         End Sub
         Friend Function ContainsRange(ByVal start As Long, ByVal length As Long) As Boolean
@@ -981,17 +981,17 @@ Module RangeSetTests
             End If
         End Function
         ''' <summary>
-        ''' Rebuilds the set from the bounds AppUtil.civ and AppUtil.ciw return for each range.
-        ''' Pieces whose start is not below their end are dropped. The asserts require every range
-        ''' left to start at residue modulo modulus and to have a length divisible by modulus. In
-        ''' the self-test, {0..9, 20..29} with residue 0 and modulus 10 is unchanged.
+        ''' Rebuilds the set from the bounds AppUtil.RoundUpToResidue and AppUtil.RoundDownToResidue
+        ''' return for each range. Pieces whose start is not below their end are dropped. The asserts
+        ''' require every range left to start at residue modulo modulus and to have a length
+        ''' divisible by modulus. In the self-test, {0..9, 20..29} with residue 0 and modulus 10 is unchanged.
         ''' </summary>
         Friend Sub KeepResidue(ByVal residue As Long, ByVal modulus As Long)
             Dim result As New RangeSet(GetRangeCount())
             Dim rangeStart As Long, rangeEnd As Long
             For i As Integer = 0 To Bounds.Count - 1 Step 2
-                rangeStart = AppUtil.civ(Bounds(i + 0), residue, modulus)
-                rangeEnd = AppUtil.ciw(Bounds(i + 1) + 1, residue, modulus)
+                rangeStart = AppUtil.RoundUpToResidue(Bounds(i + 0), residue, modulus)
+                rangeEnd = AppUtil.RoundDownToResidue(Bounds(i + 1) + 1, residue, modulus)
                 If rangeStart < rangeEnd Then
                     result.AddRange(rangeStart, rangeEnd - rangeStart)
                 End If
@@ -1016,8 +1016,8 @@ Module RangeSetTests
             Dim dilated As New RangeSet(GetRangeCount())
             Dim rangeEnd As Long
             For i As Integer = 0 To Bounds.Count - 1 Step 2
-                rangeStart = AppUtil.ciw(Bounds(i + 0), residue, modulus)
-                rangeEnd = AppUtil.civ(Bounds(i + 1) + 1, residue, modulus)
+                rangeStart = AppUtil.RoundDownToResidue(Bounds(i + 0), residue, modulus)
+                rangeEnd = AppUtil.RoundUpToResidue(Bounds(i + 1) + 1, residue, modulus)
                 dilated.AddRange(rangeStart, rangeEnd - rangeStart)
             Next
             Bounds = dilated.Bounds

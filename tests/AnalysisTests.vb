@@ -146,13 +146,13 @@ Public Class AnalysisTests
     Public Sub ParallelPassesCallEachIndexOnceWithWorkersBelowTheCount()
         Dim calls As Integer() = New Integer(999) {}
         Dim workers As New Concurrent.ConcurrentBag(Of Integer)
-        AppStartup.cmw(10, 1000, Sub(index, worker)
-                                     Threading.Interlocked.Increment(calls(index))
-                                     workers.Add(worker)
-                                 End Sub, AppStartup.ParallelOptions.None)
-        AppStartup.cnc()
+        AppStartup.RunParallelFor(10, 1000, Sub(index, worker)
+                                                Threading.Interlocked.Increment(calls(index))
+                                                workers.Add(worker)
+                                            End Sub, AppStartup.ParallelOptions.None)
+        AppStartup.WaitAll()
         Assert.Equal(Enumerable.Repeat(0, 10).Concat(Enumerable.Repeat(1, 990)), calls)
-        Assert.All(workers, Sub(worker) Assert.InRange(worker, 0, AppUtil.chf - 1))
+        Assert.All(workers, Sub(worker) Assert.InRange(worker, 0, AppUtil.WorkerCount - 1))
 
         Dim seen As New Concurrent.ConcurrentBag(Of Object)
         Dim items As New List(Of Object) From {"a", "b", "c"}
