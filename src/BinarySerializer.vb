@@ -5,26 +5,26 @@
 Friend Module BinarySerializer
     Friend Stream As IO.Stream
 
-    Friend Sub bmr(ByVal tag As Integer)
-        Stream.Write(BitConverter.GetBytes(tag), 0, 4)
+    Friend Sub WriteInt32(ByVal value As Integer)
+        Stream.Write(BitConverter.GetBytes(value), 0, 4)
     End Sub
 
-    Friend Sub bns(ByVal list As List(Of Long))
-        bmr(list.Count)
+    Friend Sub WriteList(ByVal list As List(Of Long))
+        WriteInt32(list.Count)
         For Each value As Long In list
             Stream.Write(BitConverter.GetBytes(value), 0, 8)
         Next
     End Sub
 
-    Friend Function bna() As Integer
+    Friend Function ReadInt32() As Integer
         Return BitConverter.ToInt32(ReadExactly(4), 0)
     End Function
 
     ''' <summary>
-    ''' Replaces the list's contents with the list that bns wrote.
+    ''' Replaces the list's contents with the list that WriteList wrote.
     ''' </summary>
-    Friend Sub bnt(ByVal list As List(Of Long))
-        Dim count As Integer = bna()
+    Friend Sub ReadList(ByVal list As List(Of Long))
+        Dim count As Integer = ReadInt32()
         list.Clear()
         For i As Integer = 1 To count
             list.Add(BitConverter.ToInt64(ReadExactly(8), 0))

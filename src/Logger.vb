@@ -40,14 +40,14 @@ Friend Module Logger
     ''' <summary>
     ''' Logs a numbered message: its code, then its parts.
     ''' </summary>
-    Friend Sub cpx(ByVal code As Integer, ParamArray parts As Object())
+    Friend Sub LogNumbered(ByVal code As Integer, ParamArray parts As Object())
         WriteLine(code & " " & String.Join(" ", parts.Where(Function(part) part IsNot Nothing)))
     End Sub
 
     ''' <summary>
     ''' Closes the log file; a later line opens it again.
     ''' </summary>
-    Friend Sub CloseErrorFile()
+    Friend Sub CloseLogFile()
         SyncLock logLock
             If logFile IsNot Nothing Then logFile.Dispose()
             logFile = Nothing

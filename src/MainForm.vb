@@ -39,7 +39,7 @@ Partial Public NotInheritable Class MainForm
         AppUtil.CancelRequested = True
         Logger.SetGlobalText("", Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         AppStartup.CloseAllDisks()
-        Logger.CloseErrorFile()
+        Logger.CloseLogFile()
     End Sub
 
     ''' <summary>

@@ -230,7 +230,7 @@ Module RangeSetTests
                     totalCount += _counts(i)
                 End SyncLock
             Next
-            Logger.cpx(9, GetType(T).FullName, totalCapacity, totalCount, CDbl(totalCount) / CDbl(totalCapacity), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            Logger.LogNumbered(9, GetType(T).FullName, totalCapacity, totalCount, CDbl(totalCount) / CDbl(totalCapacity), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         End Sub
         Friend Sub Add3(ByVal item As T, ByVal stripe As Integer)
             ' Mod folds any stripe number onto a stripe. The number must not be negative, since VB
@@ -687,11 +687,11 @@ Module RangeSetTests
             AddRange(value, 1)
         End Sub
         Friend Sub DebugDump(ByVal label As String)
-            Logger.cpx(10, Bounds.Count \ 2, label, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            Logger.LogNumbered(10, Bounds.Count \ 2, label, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             For i As Integer = 0 To Bounds.Count \ 2 - 1
-                Logger.cpx(11, i, Bounds(i * 2), Bounds(i * 2 + 1), Bounds(i * 2 + 1) - Bounds(i * 2) + 1, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                Logger.LogNumbered(11, i, Bounds(i * 2), Bounds(i * 2 + 1), Bounds(i * 2 + 1) - Bounds(i * 2) + 1, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Next
-            Logger.cpx(12, Bounds.Count \ 2, label, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            Logger.LogNumbered(12, Bounds.Count \ 2, label, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         End Sub
         Friend Sub Remove3(ByVal value As Long)
             RemoveRange(value, 1)
@@ -1093,14 +1093,14 @@ Module RangeSetTests
             Bounds.Sort()
         End Sub
         Friend Sub WriteBinary()
-            BinarySerializer.bmr(19)
-            BinarySerializer.bns(Bounds)
+            BinarySerializer.WriteInt32(19)
+            BinarySerializer.WriteList(Bounds)
         End Sub
         Friend Sub ReadBinary()
             ' The tag written by WriteBinary must come back first. Reader and writer must stay in
             ' the same order.
-            Trace.Assert(BinarySerializer.bna() = 19)
-            BinarySerializer.bnt(Bounds)
+            Trace.Assert(BinarySerializer.ReadInt32() = 19)
+            BinarySerializer.ReadList(Bounds)
             _cardinality = -1
         End Sub
 

@@ -177,7 +177,7 @@ Public Class RangeSetRuleTests
         Try
             first.WriteBinary()
             second.WriteBinary()
-            BinarySerializer.bmr(7)
+            BinarySerializer.WriteInt32(7)
             BinarySerializer.Stream.Position = 0
             readFirst.ReadBinary()
             readSecond.ReadBinary()
