@@ -129,7 +129,7 @@ Partial Module MatrixAnalysis
             If pending.GetCardinality() > MinMetric \ 2L Then
                 Do
                     CurrentBase = AppUtil.RandomLong(lastBlock) * 33554432L
-                Loop Until pending.Contains3(CurrentBase)
+                Loop Until pending.Contains(CurrentBase)
             Else
                 CurrentBase = pending.Bounds(0)
             End If

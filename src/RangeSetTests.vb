@@ -6,29 +6,29 @@ Module RangeSetTests
     Sub New()
         Dim map As New DualKeyMap(Of Integer)()
         Trace.Assert(map.GetCount() = 0)
-        map.Add4(1, 1, 1)
+        map.Add(1, 1, 1)
         Trace.Assert(map.GetCount() = 1)
         Dim value As Integer
         Trace.Assert(map.TryGetElement(1, 1, value))
         Trace.Assert(value = 1)
-        map.Add4(2, 1, 2)
+        map.Add(2, 1, 2)
         Trace.Assert(map.GetCount() = 2)
         Trace.Assert(map.TryGetElement(2, 1, value))
         Trace.Assert(value = 2)
-        map.Add4(1, 2, 3)
+        map.Add(1, 2, 3)
         Trace.Assert(map.GetCount() = 3)
         Trace.Assert(map.TryGetElement(1, 2, value))
         Trace.Assert(value = 3)
-        map.Remove2(1, 1)
+        map.Remove(1, 1)
         Trace.Assert(map.GetCount() = 2)
         Trace.Assert(Not map.TryGetElement(1, 1, value))
         Trace.Assert(map.TryGetElement(1, 2, value))
         Trace.Assert(value = 3)
-        map.Remove2(1, 2)
+        map.Remove(1, 2)
         Trace.Assert(map.GetCount() = 1)
         Trace.Assert(Not map.TryGetElement(1, 1, value))
         Trace.Assert(Not map.TryGetElement(1, 2, value))
-        map.Remove2(2, 1)
+        map.Remove(2, 1)
         Trace.Assert(map.GetCount() = 0)
     End Sub
 
@@ -97,11 +97,11 @@ Module RangeSetTests
     Friend NotInheritable Class PartitionedSet(Of T)
         Implements IEnumerable(Of T)
         Private ReadOnly _partitions As New List(Of HashSet(Of T))
-        Friend Sub Add2(ByVal item As T)
+        Friend Sub Add(ByVal item As T)
             ' A HashSet only rejects duplicates within itself. This check across all partitions
             ' keeps each item in one partition only. Both lookup and add cost grow with the number
             ' of partitions.
-            If Not Contains2(item) Then
+            If Not Contains(item) Then
                 If _partitions.Count = 0 Then
                     _partitions.Add(New HashSet(Of T))
                     _partitions(0).Add(item)
@@ -118,7 +118,7 @@ Module RangeSetTests
                 End If
             End If
         End Sub
-        Friend Function Contains2(ByVal item As T) As Boolean
+        Friend Function Contains(ByVal item As T) As Boolean
             For i As Integer = 0 To _partitions.Count - 1
                 If _partitions(i).Contains(item) Then
                     Return True
@@ -126,7 +126,7 @@ Module RangeSetTests
             Next
             Return False
         End Function
-        Friend Sub Clear2()
+        Friend Sub Clear()
             _partitions.Clear()
         End Sub
         Public Function GetEnumerator() As IEnumerator(Of T) Implements IEnumerable(Of T).GetEnumerator
@@ -232,7 +232,7 @@ Module RangeSetTests
             Next
             Logger.LogNumbered(9, GetType(T).FullName, totalCapacity, totalCount, CDbl(totalCount) / CDbl(totalCapacity), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         End Sub
-        Friend Sub Add3(ByVal item As T, ByVal stripe As Integer)
+        Friend Sub Add(ByVal item As T, ByVal stripe As Integer)
             ' Mod folds any stripe number onto a stripe. The number must not be negative, since VB
             ' Mod keeps the sign of the dividend.
             stripe = stripe Mod _stripeCount
@@ -324,7 +324,7 @@ Module RangeSetTests
             End If
             Return result
         End Function
-        Friend Sub Remove2(ByVal key1 As ULong, ByVal key2 As ULong)
+        Friend Sub Remove(ByVal key1 As ULong, ByVal key2 As ULong)
             ' The count changes before the key is checked. It drops even when this call then
             ' throws KeyNotFoundException.
             _count -= 1
@@ -352,7 +352,7 @@ Module RangeSetTests
                 _multiples.Remove(key1)
             End If
         End Sub
-        Friend Sub Add4(ByVal key1 As ULong, ByVal key2 As ULong, ByVal value As T)
+        Friend Sub Add(ByVal key1 As ULong, ByVal key2 As ULong, ByVal value As T)
             _count += 1
             Dim list As SortedList(Of ULong, T) = Nothing
             If _multiples.TryGetValue(key1, list) Then
@@ -673,7 +673,7 @@ Module RangeSetTests
         ''' Fast path for values added in ascending order. A repeat of the last end is ignored, and
         ''' last end + 1 only extends the last range. CInt requires that end to fit in Integer.
         ''' </summary>
-        Friend Sub Add5(ByVal value As Long)
+        Friend Sub Add(ByVal value As Long)
             Dim count As Integer = Bounds.Count
             If count > 0 Then
                 Dim last As Integer = CInt(Bounds(count - 1))
@@ -693,13 +693,13 @@ Module RangeSetTests
             Next
             Logger.LogNumbered(12, Bounds.Count \ 2, label, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         End Sub
-        Friend Sub Remove3(ByVal value As Long)
+        Friend Sub Remove(ByVal value As Long)
             RemoveRange(value, 1)
         End Sub
-        Friend Sub Add6(ByVal range As LongRange)
+        Friend Sub Add(ByVal range As LongRange)
             AddRange(range.GetStart(), range.GetLength())
         End Sub
-        Friend Sub Remove4(ByVal range As LongRange)
+        Friend Sub Remove(ByVal range As LongRange)
             RemoveRange(range.GetStart(), range.GetLength())
         End Sub
         ''' <summary>
@@ -863,12 +863,12 @@ Module RangeSetTests
                 Return 0
             End If
         End Function
-        Friend Sub Remove5(ByVal other As RangeSet)
+        Friend Sub Remove(ByVal other As RangeSet)
             For Each range As LongRange In other
                 RemoveRange(range.GetStart(), range.GetLength())
             Next
         End Sub
-        Friend Sub Add7(ByVal other As RangeSet)
+        Friend Sub Add(ByVal other As RangeSet)
             For Each range As LongRange In other
                 AddRange(range.GetStart(), range.GetLength())
             Next
@@ -877,7 +877,7 @@ Module RangeSetTests
         ''' A hit on any bound counts, since ends are inclusive. An odd insertion point lies between
         ''' a start and its end.
         ''' </summary>
-        Friend Function Contains3(ByVal value As Long) As Boolean
+        Friend Function Contains(ByVal value As Long) As Boolean
             If Bounds.Count = 0 Then Return False
             Dim index As Integer = Bounds.BinarySearch(value)
             If index >= 0 Then
@@ -925,7 +925,7 @@ Module RangeSetTests
             Dim last As Long = Bounds(index * 2 + 1)
             Return New LongRange(first, last - first + 1)
         End Function
-        Friend Sub Clear3()
+        Friend Sub Clear()
             _cardinality = -1
             Bounds.Clear()
         End Sub
@@ -949,7 +949,7 @@ Module RangeSetTests
             copy.Bounds.AddRange(Bounds)
             Return copy
         End Function
-        Friend Sub CopyTo2(ByVal target As RangeSet)
+        Friend Sub CopyTo(ByVal target As RangeSet)
             AppUtil.CopyList(Bounds, target.Bounds)
             target._cardinality = -1
         End Sub
@@ -1075,7 +1075,7 @@ Module RangeSetTests
         Friend Sub ReadXml(ByVal node As XmlNode)
             ' The set is emptied first, so input that throws part way leaves it empty or partly
             ' filled.
-            Clear3()
+            Clear()
             If node.Name.ToLower <> "rangelist" Then
                 Throw New InvalidOperationException("Wrong element name: " & node.Name & " -- expected RangeList.")
             End If

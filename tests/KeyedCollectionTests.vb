@@ -12,23 +12,23 @@ Public Class KeyedCollectionTests
     <Fact>
     Public Sub DualKeyMapMovesKey1BetweenSingleEntryAndList()
         Dim map As New RangeSetTests.DualKeyMap(Of String)()
-        map.Add4(1, 10, "a")
-        map.Add4(1, 30, "c")
-        map.Add4(1, 20, "b")
-        map.Add4(2, 10, "d")
+        map.Add(1, 10, "a")
+        map.Add(1, 30, "c")
+        map.Add(1, 20, "b")
+        map.Add(2, 10, "d")
         Assert.Equal(4, map.GetCount())
         Assert.Equal("b", map.GetElement(1, 20))
-        map.Remove2(1, 20)
-        map.Remove2(1, 10)
+        map.Remove(1, 20)
+        map.Remove(1, 10)
         ' One entry left under key 1: it is found again through the single-entry store.
         Dim value As String = Nothing
         Assert.True(map.TryGetElement(1, 30, value))
         Assert.Equal("c", value)
-        map.Add4(1, 40, "e")
+        map.Add(1, 40, "e")
         Assert.Equal("e", map.GetElement(1, 40))
         Assert.Equal("c", map.GetElement(1, 30))
-        map.Remove2(1, 30)
-        map.Remove2(1, 40)
+        map.Remove(1, 30)
+        map.Remove(1, 40)
         Assert.False(map.TryGetElement(1, 40, value))
         Assert.Equal("d", map.GetElement(2, 10))
         Assert.Equal(1, map.GetCount())
@@ -37,16 +37,16 @@ Public Class KeyedCollectionTests
     <Fact>
     Public Sub DualKeyMapRejectsMissingPairs()
         Dim map As New RangeSetTests.DualKeyMap(Of Integer)()
-        map.Add4(1, 10, 5)
-        map.Add4(2, 10, 6)
-        map.Add4(2, 20, 7)
+        map.Add(1, 10, 5)
+        map.Add(2, 10, 6)
+        map.Add(2, 20, 7)
         Dim value As Integer = -1
         For Each pair As ULong() In {({3UL, 10UL}), ({1UL, 20UL}), ({2UL, 30UL})}
             Assert.Throws(Of KeyNotFoundException)(Function() map.GetElement(pair(0), pair(1)))
             Assert.False(map.TryGetElement(pair(0), pair(1), value))
-            Assert.Throws(Of KeyNotFoundException)(Sub() map.Remove2(pair(0), pair(1)))
+            Assert.Throws(Of KeyNotFoundException)(Sub() map.Remove(pair(0), pair(1)))
         Next
-        ' The count drops before the key is checked, even when Remove2 then throws.
+        ' The count drops before the key is checked, even when Remove then throws.
         Assert.Equal(0, map.GetCount())
         Assert.Equal(7, map.GetElement(2, 20))
     End Sub
@@ -110,17 +110,17 @@ Public Class KeyedCollectionTests
     Public Sub PartitionedSetKeepsEachItemOnceAcrossPartitions()
         Dim items As New RangeSetTests.PartitionedSet(Of Integer)()
         For item As Integer = 0 To PartitionSize - 1
-            items.Add2(item)
+            items.Add(item)
         Next
-        items.Add2(-1)
-        items.Add2(5)
-        items.Add2(-1)
-        Assert.True(items.Contains2(-1))
+        items.Add(-1)
+        items.Add(5)
+        items.Add(-1)
+        Assert.True(items.Contains(-1))
         Assert.Equal(PartitionSize + 1, Enumerable.Count(items))
-        items.Clear2()
-        Assert.False(items.Contains2(5))
+        items.Clear()
+        Assert.False(items.Contains(5))
         Assert.Empty(items)
-        items.Add2(3)
+        items.Add(3)
         Dim walker As IEnumerator(Of Integer) = items.GetEnumerator()
         Assert.True(walker.MoveNext())
         Assert.Equal(3, walker.Current)
@@ -133,9 +133,9 @@ Public Class KeyedCollectionTests
     <Fact>
     Public Sub StripedBufferTakesNewestItemOfTheFoldedStripe()
         Dim buffer As New RangeSetTests.StripedBuffer(Of Integer)(3)
-        buffer.Add3(1, 0)
-        buffer.Add3(2, 3)
-        buffer.Add3(3, 1)
+        buffer.Add(1, 0)
+        buffer.Add(2, 3)
+        buffer.Add(3, 1)
         Dim item As Integer
         Assert.True(buffer.TryTake(item, 6))
         Assert.Equal(2, item)
@@ -146,12 +146,12 @@ Public Class KeyedCollectionTests
         Assert.False(buffer.TryTake(item, 2))
         Assert.True(buffer.TryTake(item, 4))
         Assert.Equal(3, item)
-        ' Past the first capacity of 1024, through both AddRange and Add3.
+        ' Past the first capacity of 1024, through both AddRange and Add.
         buffer.AddRange(New List(Of Integer)(), 2)
         buffer.AddRange(Enumerable.Range(1, 1000).ToList(), 2)
         buffer.AddRange(Enumerable.Range(1001, 3000).ToList(), 5)
         For value As Integer = 4001 To 5000
-            buffer.Add3(value, 8)
+            buffer.Add(value, 8)
         Next
         For expected As Integer = 5000 To 1 Step -1
             Assert.True(buffer.TryTake(item, 2))

@@ -25,20 +25,20 @@ Public Class RangeSetRuleTests
         ranges.AddRange(10, 5)
         Assert.Equal({0L, 14, 20, 29}, ranges.Bounds)
         Assert.Equal(25, ranges.GetCardinality())
-        ranges.Add6(New RangeSetTests.RangeSet.LongRange(15, 5))
+        ranges.Add(New RangeSetTests.RangeSet.LongRange(15, 5))
         Assert.Equal({0L, 29}, ranges.Bounds)
         ranges.RemoveRange(3, 2)
-        ranges.Remove3(5)
-        ranges.Remove3(29)
+        ranges.Remove(5)
+        ranges.Remove(29)
         Assert.Equal({0L, 2, 6, 28}, ranges.Bounds)
         Assert.Equal(26, ranges.GetCardinality())
-        ' Add5 extends the last range by one and ignores a repeat of its end.
-        ranges.Add5(40)
-        ranges.Add5(41)
-        ranges.Add5(41)
+        ' Adding one value extends the last range and ignores a repeat of its end.
+        ranges.Add(40)
+        ranges.Add(41)
+        ranges.Add(41)
         Assert.Equal({0L, 2, 6, 28, 40, 41}, ranges.Bounds)
-        ranges.Remove4(New RangeSetTests.RangeSet.LongRange(41, 1))
-        ranges.Remove3(40)
+        ranges.Remove(New RangeSetTests.RangeSet.LongRange(41, 1))
+        ranges.Remove(40)
         ranges.RemoveRange(2, 5)
         ranges.AddRange(-5, 3)
         ranges.AddRange(50, 0)
@@ -51,14 +51,14 @@ Public Class RangeSetRuleTests
         Assert.Throws(Of ArgumentException)(Function() ranges.GetRange(3))
 
         Dim copy As RangeSetTests.RangeSet = ranges.Clone()
-        ranges.Remove5(Build(-4, 0, 10, 11))
+        ranges.Remove(Build(-4, 0, 10, 11))
         Assert.Equal({-5L, -5, 1, 1, 7, 9, 12, 28}, ranges.Bounds)
         Assert.Equal({-5L, -3, 0, 1, 7, 28}, copy.Bounds)
-        ranges.Add7(copy)
+        ranges.Add(copy)
         Assert.Equal({-5L, -3, 0, 1, 7, 28}, ranges.Bounds)
         Dim target As RangeSetTests.RangeSet = Build(100, 200)
         Assert.Equal(101, target.GetCardinality())
-        Build(1, 4).CopyTo2(target)
+        Build(1, 4).CopyTo(target)
         Assert.Equal({1L, 4}, target.Bounds)
         Assert.Equal(4, target.GetCardinality())
         ranges.AddRange(-10, 50)
@@ -68,7 +68,7 @@ Public Class RangeSetRuleTests
         Assert.Equal({7L, 10}, touching.Bounds)
         ' A one-value range stores its value twice; either copy may be the one found.
         Dim singles As RangeSetTests.RangeSet = Build(5, 5, 9, 9)
-        singles.Remove3(5)
+        singles.Remove(5)
         singles.RemoveRange(7, 3)
         Assert.Empty(singles.Bounds)
     End Sub
@@ -77,10 +77,10 @@ Public Class RangeSetRuleTests
     Public Sub ContainsAndLookupsTreatBothEndsAsInside()
         Dim ranges As RangeSetTests.RangeSet = Build(1, 10, 20, 20, 30, 40)
         For Each value As Long In {1, 5, 10, 20, 30, 40}
-            Assert.True(ranges.Contains3(value), CStr(value))
+            Assert.True(ranges.Contains(value), CStr(value))
         Next
         For Each value As Long In {0, 11, 19, 21, 41}
-            Assert.False(ranges.Contains3(value), CStr(value))
+            Assert.False(ranges.Contains(value), CStr(value))
         Next
         Assert.True(ranges.ContainsRange(1, 10))
         Assert.True(ranges.ContainsRange(2, 9))
@@ -101,7 +101,7 @@ Public Class RangeSetRuleTests
         Assert.Null(ranges.GetRangeContaining(15))
         Dim empty As New RangeSetTests.RangeSet()
         Assert.False(empty.ContainsRange(1, 1))
-        Assert.False(empty.Contains3(0))
+        Assert.False(empty.Contains(0))
         Assert.Null(empty.GetRangeContaining(0))
     End Sub
 
