@@ -37,7 +37,7 @@ Partial Public NotInheritable Class MainForm
 
     Private Sub MainForm_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         AppUtil.CancelRequested = True
-        Logger.SetGlobalText("", Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        Logger.SetGlobalText("")
         AppStartup.CloseAllDisks()
         Logger.CloseLogFile()
     End Sub
@@ -867,7 +867,7 @@ Partial Public NotInheritable Class MainForm
         ' Relies on the items "Disk", "Time" and "Both" being in the same order as the
         ' HighlightMode values.
         markMode = CType(ModeCombo.SelectedIndex, HighlightMode)
-        Logger.SetStatusText("Set modus to ", ModeCombo.Text, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        Logger.SetStatusText("Set modus to ", ModeCombo.Text)
         PaintSpectrum()
     End Sub
 
@@ -889,7 +889,7 @@ Partial Public NotInheritable Class MainForm
     ''' The threshold is only read while painting, so it takes effect on the next repaint.
     ''' </summary>
     Private Sub ThresholdCombo_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ThresholdCombo.SelectedIndexChanged
-        Logger.SetStatusText("Set threshold to ", ThresholdCombo.Text, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        Logger.SetStatusText("Set threshold to ", ThresholdCombo.Text)
     End Sub
 
     Private Sub PlotBox_MouseClick(sender As Object, e As MouseEventArgs) Handles PlotBox.MouseClick
@@ -995,7 +995,7 @@ Partial Public NotInheritable Class MainForm
     Private Sub SizeUpDown_ValueChanged(sender As Object, e As EventArgs) Handles SizeUpDown.ValueChanged
         ' MinDepth selects the table and sets how many rows the spectrum shows.
         MatrixAnalysis.MinDepth = Convert.ToInt64(SizeUpDown.Value)
-        Logger.SetStatusText("Selected Blocks: ", MatrixAnalysis.MinDepth, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        Logger.SetStatusText("Selected Blocks: ", MatrixAnalysis.MinDepth)
         PaintSpectrum()
     End Sub
 

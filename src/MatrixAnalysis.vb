@@ -198,7 +198,7 @@ Partial Module MatrixAnalysis
 
         report.Complete()
         IsComplete = True
-        Logger.Log(Resources.GetString(378692159), Now.Subtract(startTime).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        Logger.Log(Resources.GetString(378692159), Now.Subtract(startTime).TotalSeconds)
 
         line = String.Empty
         For bucket As Integer = 0 To histograms(0).Count - 1
@@ -208,29 +208,29 @@ Partial Module MatrixAnalysis
                 ' logs as NaN.
                 line = line & Resources.GetString(378692166) & (CDbl(histograms(disk)(bucket)) / CDbl(totalSamples)).ToString(Resources.GetString(378692181))
             Next
-            Logger.Log(line, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            Logger.Log(line)
         Next
 
-        Logger.Log(Resources.GetString(378692204), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        Logger.Log(Resources.GetString(378692204))
         line = Resources.GetString(378692166)
         For col As Integer = 0 To CInt(Dimension - 1L)
             line = line & Resources.GetString(378692166) & col.ToString()
         Next
-        Logger.Log(line, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        Logger.Log(line)
 
         For row As Integer = 0 To CInt(Dimension - 1L)
             line = Resources.GetString(378692166) & row.ToString()
             For col As Integer = 0 To CInt(Dimension - 1L)
                 line = line & Resources.GetString(378692166) & Ratios(row, col).ToString(Resources.GetString(378692219))
             Next
-            Logger.Log(line, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            Logger.Log(line)
         Next
 
-        Logger.Log(Resources.GetString(378692210), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        Logger.Log(Resources.GetString(378692210))
         For disk As Integer = 0 To CInt(Dimension - 1L)
             ' This logs the sectors in the scanned length that the row total does not count. A
             ' MinMetric of 1 GiB gives 2097152 sectors.
-            Logger.Log(Resources.GetString(378692225), disk, MinMetric \ 512L - mRowTotals(disk), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            Logger.Log(Resources.GetString(378692225), disk, MinMetric \ 512L - mRowTotals(disk))
         Next
     End Sub
 

@@ -230,7 +230,7 @@ Module RangeSetTests
                     totalCount += _counts(i)
                 End SyncLock
             Next
-            Logger.LogNumbered(9, GetType(T).FullName, totalCapacity, totalCount, CDbl(totalCount) / CDbl(totalCapacity), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            Logger.LogNumbered(9, GetType(T).FullName, totalCapacity, totalCount, CDbl(totalCount) / CDbl(totalCapacity))
         End Sub
         Friend Sub Add(ByVal item As T, ByVal stripe As Integer)
             ' Mod folds any stripe number onto a stripe. The number must not be negative, since VB
@@ -687,11 +687,11 @@ Module RangeSetTests
             AddRange(value, 1)
         End Sub
         Friend Sub DebugDump(ByVal label As String)
-            Logger.LogNumbered(10, Bounds.Count \ 2, label, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            Logger.LogNumbered(10, Bounds.Count \ 2, label)
             For i As Integer = 0 To Bounds.Count \ 2 - 1
-                Logger.LogNumbered(11, i, Bounds(i * 2), Bounds(i * 2 + 1), Bounds(i * 2 + 1) - Bounds(i * 2) + 1, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                Logger.LogNumbered(11, i, Bounds(i * 2), Bounds(i * 2 + 1), Bounds(i * 2 + 1) - Bounds(i * 2) + 1)
             Next
-            Logger.LogNumbered(12, Bounds.Count \ 2, label, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            Logger.LogNumbered(12, Bounds.Count \ 2, label)
         End Sub
         Friend Sub Remove(ByVal value As Long)
             RemoveRange(value, 1)
