@@ -63,7 +63,7 @@ Friend NotInheritable Class ItemListPanel
         Try
             Dim disk As Record = AppStartup.OpenDisk(path)
             driveList.Items.Add(New ListViewItem({path, disk.GetSerialNumber(), FormatSize(disk.GetLength())}) With {.Tag = disk})
-            CalculateTotalTimes()
+            CalculateTotals()
         Catch ex As Exception
             Logger.SetStatusText("Cannot open ", path, ": ", ex.Message)
         End Try
@@ -84,7 +84,7 @@ Friend NotInheritable Class ItemListPanel
     ''' Brings the totals line up to date: the number of drives and the length all of them share,
     ''' which the analysis reads in 32 MiB blocks.
     ''' </summary>
-    Friend Sub CalculateTotalTimes()
+    Friend Sub CalculateTotals()
         Dim disks As List(Of Record) = GetRecords()
         Dim sharedLength As Long = If(disks.Count = 0, 0L, disks.Min(Function(disk) disk.GetLength()))
         totalsLabel.Text = String.Format("{0} drives, shared length {1}: {2} blocks of 32 MiB", disks.Count, FormatSize(sharedLength), sharedLength \ 33554432L)
@@ -110,7 +110,7 @@ Friend NotInheritable Class ItemListPanel
         For Each item As ListViewItem In driveList.SelectedItems.Cast(Of ListViewItem)().ToList()
             driveList.Items.Remove(item)
         Next
-        CalculateTotalTimes()
+        CalculateTotals()
     End Sub
 
     Private Shared Function FormatSize(ByVal length As Long) As String

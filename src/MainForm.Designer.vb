@@ -42,10 +42,10 @@ Partial Class MainForm
         Me.RangeStartLabel = New System.Windows.Forms.Label()
         Me.RangeEndLabel = New System.Windows.Forms.Label()
         Me.OffsetUpDown = New System.Windows.Forms.NumericUpDown()
-        Me.RangeStartBox = New System.Windows.Forms.DomainUpDown()
+        Me.WindowSizeBox = New System.Windows.Forms.DomainUpDown()
         Me.PlotTitleLabel = New System.Windows.Forms.Label()
         Me.ThresholdLabel = New System.Windows.Forms.Label()
-        Me.RangeEndBox = New System.Windows.Forms.DomainUpDown()
+        Me.BlockCountBox = New System.Windows.Forms.DomainUpDown()
         Me.SettingsPage = New System.Windows.Forms.TabPage()
         Me.SettingsLayout = New TablePanel()
         Me.CheckLayout = New TablePanel()
@@ -261,10 +261,10 @@ Partial Class MainForm
         Me.PlotLegendLayout.Controls.Add(Me.RangeStartLabel, 0, 1)
         Me.PlotLegendLayout.Controls.Add(Me.RangeEndLabel, 2, 1)
         Me.PlotLegendLayout.Controls.Add(Me.OffsetUpDown, 1, 1)
-        Me.PlotLegendLayout.Controls.Add(Me.RangeStartBox, 3, 1)
+        Me.PlotLegendLayout.Controls.Add(Me.WindowSizeBox, 3, 1)
         Me.PlotLegendLayout.Controls.Add(Me.PlotTitleLabel, 0, 0)
         Me.PlotLegendLayout.Controls.Add(Me.ThresholdLabel, 4, 1)
-        Me.PlotLegendLayout.Controls.Add(Me.RangeEndBox, 5, 1)
+        Me.PlotLegendLayout.Controls.Add(Me.BlockCountBox, 5, 1)
         Me.PlotLegendLayout.Dock = System.Windows.Forms.DockStyle.Fill
         Me.PlotLegendLayout.Location = New System.Drawing.Point(5, 415)
         Me.PlotLegendLayout.Margin = New System.Windows.Forms.Padding(5)
@@ -308,14 +308,14 @@ Partial Class MainForm
         Me.OffsetUpDown.Size = New System.Drawing.Size(120, 20)
         Me.OffsetUpDown.TabIndex = 3
         '
-        'RangeStartBox
+        'WindowSizeBox
         '
-        Me.RangeStartBox.Anchor = System.Windows.Forms.AnchorStyles.Left
-        Me.RangeStartBox.Location = New System.Drawing.Point(446, 28)
-        Me.RangeStartBox.Margin = New System.Windows.Forms.Padding(5)
-        Me.RangeStartBox.Name = "RangeStartBox"
-        Me.RangeStartBox.Size = New System.Drawing.Size(120, 20)
-        Me.RangeStartBox.TabIndex = 4
+        Me.WindowSizeBox.Anchor = System.Windows.Forms.AnchorStyles.Left
+        Me.WindowSizeBox.Location = New System.Drawing.Point(446, 28)
+        Me.WindowSizeBox.Margin = New System.Windows.Forms.Padding(5)
+        Me.WindowSizeBox.Name = "WindowSizeBox"
+        Me.WindowSizeBox.Size = New System.Drawing.Size(120, 20)
+        Me.WindowSizeBox.TabIndex = 4
         '
         'PlotTitleLabel
         '
@@ -340,14 +340,14 @@ Partial Class MainForm
         Me.ThresholdLabel.Text = "Sample:"
         Me.ThresholdLabel.TextAlign = System.Drawing.ContentAlignment.MiddleRight
         '
-        'RangeEndBox
+        'BlockCountBox
         '
-        Me.RangeEndBox.Anchor = System.Windows.Forms.AnchorStyles.Left
-        Me.RangeEndBox.Location = New System.Drawing.Point(738, 28)
-        Me.RangeEndBox.Name = "RangeEndBox"
-        Me.RangeEndBox.Size = New System.Drawing.Size(120, 20)
-        Me.RangeEndBox.TabIndex = 6
-        Me.RangeEndBox.Text = "1 - 1"
+        Me.BlockCountBox.Anchor = System.Windows.Forms.AnchorStyles.Left
+        Me.BlockCountBox.Location = New System.Drawing.Point(738, 28)
+        Me.BlockCountBox.Name = "BlockCountBox"
+        Me.BlockCountBox.Size = New System.Drawing.Size(120, 20)
+        Me.BlockCountBox.TabIndex = 6
+        Me.BlockCountBox.Text = "1 - 1"
         '
         'SettingsPage
         '
@@ -549,7 +549,7 @@ Partial Class MainForm
     Friend WithEvents RangeStartLabel As System.Windows.Forms.Label
     Friend WithEvents RangeEndLabel As System.Windows.Forms.Label
     Friend WithEvents OffsetUpDown As System.Windows.Forms.NumericUpDown
-    Friend WithEvents RangeStartBox As System.Windows.Forms.DomainUpDown
+    Friend WithEvents WindowSizeBox As System.Windows.Forms.DomainUpDown
     Friend WithEvents ChartLayout As TablePanel
     Friend WithEvents ProgressBar As System.Windows.Forms.ProgressBar
     Friend WithEvents SettingsLayout As TablePanel
@@ -565,6 +565,6 @@ Partial Class MainForm
     Friend WithEvents SizeLabel As System.Windows.Forms.Label
     Friend WithEvents ThresholdCombo As System.Windows.Forms.ComboBox
     Friend WithEvents ThresholdLabel As System.Windows.Forms.Label
-    Friend WithEvents RangeEndBox As System.Windows.Forms.DomainUpDown
+    Friend WithEvents BlockCountBox As System.Windows.Forms.DomainUpDown
     Friend WithEvents EnlargeCheck As System.Windows.Forms.CheckBox
 End Class

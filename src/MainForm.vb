@@ -4,7 +4,7 @@ Imports System.Threading
 Partial Public NotInheritable Class MainForm
     ''' <summary>
     ''' A value of -1 means no zoom box. A left click sets it, and a second click or a change of
-    ''' RangeEndBox clears it.
+    ''' BlockCountBox clears it.
     ''' </summary>
     Private zoomBlock As Long = -1
     Private zoomX As Single = 0.0F
@@ -47,7 +47,7 @@ Partial Public NotInheritable Class MainForm
     ''' The assert holds only for powers of two, which FillRangeItems guarantees.
     ''' </summary>
     Private Sub GetInterval(ByRef windowLength As Long, ByRef logLength As Long)
-        Dim parts() As String = Split(RangeStartBox.Text, " ")
+        Dim parts() As String = Split(WindowSizeBox.Text, " ")
         windowLength = CLng(parts(0))
 
         If windowLength = 1 Then
@@ -87,25 +87,25 @@ Partial Public NotInheritable Class MainForm
         Me.Icon = AppUtil.GetApplicationIcon()
 
         ' Intervalle initialisieren.
-        FillRangeItems(RangeEndBox)
-        Trace.Assert(RangeEndBox.Items.Count > 0)
+        FillRangeItems(BlockCountBox)
+        Trace.Assert(BlockCountBox.Items.Count > 0)
 
-        FillRangeItems(RangeStartBox)
+        FillRangeItems(WindowSizeBox)
         ' Index 4 is selected below, so at least five items are needed.
-        Trace.Assert(RangeStartBox.Items.Count > 4)
+        Trace.Assert(WindowSizeBox.Items.Count > 4)
 
-        ' RangeEndBox is set first because its handler raises RangeStartBox's index. The following
+        ' BlockCountBox is set first because its handler raises WindowSizeBox's index. The following
         ' line then overrides that with index 4, which is 128 blocks.
-        RangeEndBox.SelectedIndex = 0
-        RangeStartBox.SelectedIndex = 4
-        GetInterval(MatrixAnalysis.WindowSize, MatrixAnalysis.RepeatLimit)
+        BlockCountBox.SelectedIndex = 0
+        WindowSizeBox.SelectedIndex = 4
+        GetInterval(MatrixAnalysis.WindowSize, MatrixAnalysis.WindowExponent)
 
         ' Vergleichsmodus initialisieren.
         ModeCombo.SelectedIndex = 0
         ThresholdCombo.SelectedIndex = 0
 
         AppStartup.Prepare()
-        SequenceList.CalculateTotalTimes()
+        SequenceList.CalculateTotals()
     End Sub
 
     ''' <summary>
@@ -128,7 +128,7 @@ Partial Public NotInheritable Class MainForm
             InitPlot()
             plotGraphics.FillRectangle(Brushes.White, 0, 0, plotBitmap.Width, plotBitmap.Height)
 
-            Dim blockCount As Long = CLng(2 ^ (11 - RangeEndBox.SelectedIndex))
+            Dim blockCount As Long = CLng(2 ^ (11 - BlockCountBox.SelectedIndex))
             scaleFactor = 1
 
             ' Berechnen, wieviel vom Bild genutzt werden soll. Es gibt 2 Fälle:
@@ -353,22 +353,22 @@ Partial Public NotInheritable Class MainForm
         RedrawAll()
 
         If EnlargeCheck.Checked Then
-            MatrixAnalysis.IsRunning = True
+            MatrixAnalysis.IsEnlarged = True
         End If
 
-        MatrixAnalysis.MaxLevel = CInt(MatrixAnalysis.Dimension + 2)
+        MatrixAnalysis.MaxTableWidth = CInt(MatrixAnalysis.Dimension + 2)
 
-        If MatrixAnalysis.IsRunning Then
-            MatrixAnalysis.MaxLevel *= 64
+        If MatrixAnalysis.IsEnlarged Then
+            MatrixAnalysis.MaxTableWidth *= 64
         End If
 
         ' Value is dropped to the minimum of 2 before Maximum changes, then set to Dimension,
-        ' which is within Dimension + 2. Each change also writes MinDepth through
+        ' which is within Dimension + 2. Each change also writes TableWidth through
         ' SizeUpDown_ValueChanged.
         SizeUpDown.Value = 2
-        SizeUpDown.Maximum = MatrixAnalysis.MaxLevel
+        SizeUpDown.Maximum = MatrixAnalysis.MaxTableWidth
         SizeUpDown.Value = MatrixAnalysis.Dimension
-        MatrixAnalysis.MinDepth = MatrixAnalysis.Dimension
+        MatrixAnalysis.TableWidth = MatrixAnalysis.Dimension
         MainTabs.SelectedTab = ChartPage
         MatrixAnalysis.IsComplete = False
         MatrixAnalysis.Progress = 0
@@ -522,8 +522,8 @@ Partial Public NotInheritable Class MainForm
     End Sub
 
     ''' <summary>
-    ''' Draws one column per display position and MinDepth rows from the table chosen by
-    ''' RepeatLimit, BaseOffset and MinDepth. It draws family colours, highlights and arrows.
+    ''' Draws one column per display position and TableWidth rows from the table chosen by
+    ''' WindowExponent, BaseOffset and TableWidth. It draws family colours, highlights and arrows.
     ''' </summary>
     Private Sub PaintSpectrum()
         Dim bestRow As Integer
@@ -558,7 +558,7 @@ Partial Public NotInheritable Class MainForm
                 UiHelper.SetText(CType(CheckLayout.GetControlFromPosition(2 * i, 2), Label), MatrixAnalysis.Records(MatrixAnalysis.IndexMap(i)).GetSerialNumber())
             Next
 
-            table = MatrixAnalysis.Tables(MatrixAnalysis.RepeatLimit, MatrixAnalysis.BaseOffset, MatrixAnalysis.MinDepth)
+            table = MatrixAnalysis.Tables(MatrixAnalysis.WindowExponent, MatrixAnalysis.BaseOffset, MatrixAnalysis.TableWidth)
 
             ' The table stays locked for the whole drawing so that all Find and Locate calls read
             ' it inside one section.
@@ -567,8 +567,8 @@ Partial Public NotInheritable Class MainForm
                 spectrumGraphics.FillRectangle(Brushes.White, 0, 0, spectrumBitmap.Width, spectrumBitmap.Height)
 
                 cellWidth = CSng(spectrumBitmap.Width) / CSng(MatrixAnalysis.Dimension)
-                ' One extra row is allowed below the MinDepth grid rows.
-                cellHeight = CSng(spectrumBitmap.Height) / CSng(MatrixAnalysis.MinDepth + 1)
+                ' One extra row is allowed below the TableWidth grid rows.
+                cellHeight = CSng(spectrumBitmap.Height) / CSng(MatrixAnalysis.TableWidth + 1)
 
                 ' Threshold umrechnen.
                 Dim threshold As Double = CDbl(Strings.Left(ThresholdCombo.Text, 2)) / 100
@@ -627,7 +627,7 @@ Partial Public NotInheritable Class MainForm
                 For col As Integer = 0 To MatrixAnalysis.Dimension - 1
                     If Not MatrixAnalysis.ActiveFlags(col) Then
                         Dim col_x As Single = cellWidth * col
-                        spectrumGraphics.FillRectangle(crossBrush, col_x, 0, cellWidth, cellHeight * (MatrixAnalysis.MinDepth + 1))
+                        spectrumGraphics.FillRectangle(crossBrush, col_x, 0, cellWidth, cellHeight * (MatrixAnalysis.TableWidth + 1))
                     End If
                 Next
 
@@ -652,7 +652,7 @@ Partial Public NotInheritable Class MainForm
                         Using Col_Brush As New SolidBrush(common_colors(color_index))
                             For Each block_index As Integer In family
                                 Dim col_x As Single = cellWidth * block_index
-                                spectrumGraphics.FillRectangle(Col_Brush, col_x, 0.0F, cellWidth, cellHeight * CSng(MatrixAnalysis.MinDepth + 0.5))
+                                spectrumGraphics.FillRectangle(Col_Brush, col_x, 0.0F, cellWidth, cellHeight * CSng(MatrixAnalysis.TableWidth + 0.5))
                             Next
                         End Using
 
@@ -694,7 +694,7 @@ Partial Public NotInheritable Class MainForm
                 For col As Integer = 0 To MatrixAnalysis.Dimension - 1
                     Dim col_x As Single = cellWidth * col
 
-                    For block As Integer = 0 To MatrixAnalysis.MinDepth - 1
+                    For block As Integer = 0 To MatrixAnalysis.TableWidth - 1
                         Dim col_y As Single = cellHeight * block
 
                         Dim col_w As Single = cellWidth
@@ -710,11 +710,11 @@ Partial Public NotInheritable Class MainForm
                 Next
 
                 ' Marker einblenden.
-                Dim enabled_fields(MatrixAnalysis.Dimension - 1, MatrixAnalysis.MinDepth - 1) As Boolean
+                Dim enabled_fields(MatrixAnalysis.Dimension - 1, MatrixAnalysis.TableWidth - 1) As Boolean
 
                 For col As Integer = 0 To MatrixAnalysis.Dimension - 1
                     If Not MatrixAnalysis.ActiveFlags(col) Then
-                        For block As Integer = 0 To MatrixAnalysis.MinDepth - 1
+                        For block As Integer = 0 To MatrixAnalysis.TableWidth - 1
                             enabled_fields(col, block) = True
                         Next
                     End If
@@ -744,13 +744,13 @@ Partial Public NotInheritable Class MainForm
                     ' points to the second of two.
                     Dim first As Integer = family(0)
 
-                    For block As Integer = 0 To MatrixAnalysis.MinDepth - 1
+                    For block As Integer = 0 To MatrixAnalysis.TableWidth - 1
                         table.Locate(block, first, targetRow, targetCol)
 
                         ' Nicht zeichnen, wenn für eines der beiden Felder bereits
                         ' ein Marker gesetzt wurde
-                        If Not enabled_fields(first, block Mod MatrixAnalysis.MinDepth) AndAlso
-                           Not enabled_fields(targetCol, targetRow Mod MatrixAnalysis.MinDepth) Then
+                        If Not enabled_fields(first, block Mod MatrixAnalysis.TableWidth) AndAlso
+                           Not enabled_fields(targetCol, targetRow Mod MatrixAnalysis.TableWidth) Then
 
                             ' Familie der Zieldisk suchen.
                             Dim target_family As List(Of Integer) = Nothing
@@ -875,12 +875,12 @@ Partial Public NotInheritable Class MainForm
         PaintPlot()
         PaintSpectrum()
 
-        ' Progress is only shown once MinMetric is positive, which avoids dividing by zero.
-        If MatrixAnalysis.MinMetric > 0 Then
+        ' Progress is only shown once ScanLength is positive, which avoids dividing by zero.
+        If MatrixAnalysis.ScanLength > 0 Then
             If MatrixAnalysis.IsComplete Then
                 UiHelper.SetProgressBar(ProgressBar, 1.0, ToolTip)
             Else
-                UiHelper.SetProgressBar(ProgressBar, MatrixAnalysis.Progress / MatrixAnalysis.MinMetric, ToolTip)
+                UiHelper.SetProgressBar(ProgressBar, MatrixAnalysis.Progress / MatrixAnalysis.ScanLength, ToolTip)
             End If
         End If
     End Sub
@@ -921,7 +921,7 @@ Partial Public NotInheritable Class MainForm
                 End If
 
                 ' Only the blocks that the plot shows can be chosen.
-                If block >= 0 AndAlso block < 2 ^ (11 - RangeEndBox.SelectedIndex) Then
+                If block >= 0 AndAlso block < 2 ^ (11 - BlockCountBox.SelectedIndex) Then
                     zoomBlock = block
                 End If
             End If
@@ -973,9 +973,9 @@ Partial Public NotInheritable Class MainForm
     ''' A shorter window can leave the offset out of range. Folding it with Mod keeps the same phase
     ''' within the new window.
     ''' </summary>
-    Private Sub RangeStartBox_SelectedItemChanged(sender As Object, e As EventArgs) Handles RangeStartBox.SelectedItemChanged
+    Private Sub WindowSizeBox_SelectedItemChanged(sender As Object, e As EventArgs) Handles WindowSizeBox.SelectedItemChanged
         Try
-            GetInterval(MatrixAnalysis.WindowSize, MatrixAnalysis.RepeatLimit)
+            GetInterval(MatrixAnalysis.WindowSize, MatrixAnalysis.WindowExponent)
 
             If OffsetUpDown.Value >= MatrixAnalysis.WindowSize Then
                 OffsetUpDown.Value = OffsetUpDown.Value Mod MatrixAnalysis.WindowSize
@@ -993,20 +993,20 @@ Partial Public NotInheritable Class MainForm
     End Sub
 
     Private Sub SizeUpDown_ValueChanged(sender As Object, e As EventArgs) Handles SizeUpDown.ValueChanged
-        ' MinDepth selects the table and sets how many rows the spectrum shows.
-        MatrixAnalysis.MinDepth = Convert.ToInt64(SizeUpDown.Value)
-        Logger.SetStatusText("Selected Blocks: ", MatrixAnalysis.MinDepth)
+        ' TableWidth selects the table and sets how many rows the spectrum shows.
+        MatrixAnalysis.TableWidth = Convert.ToInt64(SizeUpDown.Value)
+        Logger.SetStatusText("Selected Blocks: ", MatrixAnalysis.TableWidth)
         PaintSpectrum()
     End Sub
 
     ''' <summary>
-    ''' This keeps RangeStartBox's index at or above RangeEndBox's, so the window is never longer
+    ''' This keeps WindowSizeBox's index at or above BlockCountBox's, so the window is never longer
     ''' than the plotted block count. The zoom is dropped because block positions change.
     ''' </summary>
-    Private Sub RangeEndBox_SelectedItemChanged(sender As Object, e As EventArgs) Handles RangeEndBox.SelectedItemChanged
+    Private Sub BlockCountBox_SelectedItemChanged(sender As Object, e As EventArgs) Handles BlockCountBox.SelectedItemChanged
         Try
-            If RangeStartBox.SelectedIndex < RangeEndBox.SelectedIndex Then
-                RangeStartBox.SelectedIndex = RangeEndBox.SelectedIndex
+            If WindowSizeBox.SelectedIndex < BlockCountBox.SelectedIndex Then
+                WindowSizeBox.SelectedIndex = BlockCountBox.SelectedIndex
             End If
 
             zoomBlock = -1

@@ -1,17 +1,17 @@
 Partial Module MatrixAnalysis
 
-    Friend MaxLevel As Integer
+    Friend MaxTableWidth As Integer
     Friend IsReady As Boolean
     Private mMSBOrder As Long
     Private mLSBOrder As Long
-    Friend MinMetric As Long
+    Friend ScanLength As Long
     Friend CurrentBase As Long
     Friend Progress As Long
     Friend IsComplete As Boolean
     Private mPairCounts As Long()
     Private mRowTotals As Long()
     Friend Records As New List(Of Record)
-    Friend IsRunning As Boolean = False
+    Friend IsEnlarged As Boolean = False
     Friend IndexMap As New List(Of Integer)
     Friend ActiveFlags As Boolean() = New Boolean(-1) {}
     Private mSectorValues As Integer() = New Integer(-1) {}
@@ -22,9 +22,9 @@ Partial Module MatrixAnalysis
     Friend Averages As Double() = New Double(2047) {}
     Friend BaseOffset As Long = 0L
     Friend WindowSize As Long = 32L
-    Friend RepeatLimit As Long = 5L
+    Friend WindowExponent As Long = 5L
     Friend Dimension As Long = 0L
-    Friend MinDepth As Long = 2L
+    Friend TableWidth As Long = 2L
     Friend Ratios As Double(,) = New Double(-1, -1) {}
     Friend Tables As RankTable(,,) = New RankTable(10, 2047, -1) {}
 
@@ -44,8 +44,8 @@ Partial Module MatrixAnalysis
     End Sub
 
     ''' <summary>
-    ''' Dimension, MaxLevel, Records and IndexMap must be set before this runs, because RankTable
-    ''' sizes its arrays from Dimension.
+    ''' Dimension, MaxTableWidth, Records and IndexMap must be set before this runs, because
+    ''' RankTable sizes its arrays from Dimension.
     ''' </summary>
     Friend Sub RunAnalysis()
         Dim line As String
@@ -65,10 +65,10 @@ Partial Module MatrixAnalysis
         Dim startTime As DateTime = Now
 
         EntropyTables.InitTables()
-        ' Only widths 2 to MaxLevel are filled, so slots for width 0 and 1 stay Nothing. Each
+        ' Only widths 2 to MaxTableWidth are filled, so slots for width 0 and 1 stay Nothing. Each
         ' level holds 2^level tables; level 3 gives offsets 0 to 7.
-        Tables = New RankTable(10, 2047, MaxLevel) {}
-        For width As Integer = 2 To MaxLevel
+        Tables = New RankTable(10, 2047, MaxTableWidth) {}
+        For width As Integer = 2 To MaxTableWidth
             For level As Long = 0 To 10
                 For index As Long = 0 To CLng(2 ^ level - 1)
                     Tables(CInt(level), CInt(index), width) = New RankTable(index, level, width)
@@ -76,7 +76,7 @@ Partial Module MatrixAnalysis
             Next
         Next
 
-        MinMetric = Records(0).GetLength()
+        ScanLength = Records(0).GetLength()
         lastValues = New List(Of Double)
         diskIndices = New List(Of Object)
         histograms = New List(Of List(Of Long))
@@ -95,7 +95,7 @@ Partial Module MatrixAnalysis
 
         ' Work items match the filled Tables slots exactly, so ProcessWorkItem never reaches a
         ' Nothing entry.
-        For width As Integer = 2 To MaxLevel
+        For width As Integer = 2 To MaxTableWidth
             For exponent As Long = 0 To 10
                 For offset As Long = 0 To CLng(2 ^ exponent - 1)
                     workItems.Add(New WorkItem With {.Exponent = exponent, .Offset = offset, .Width = width})
@@ -106,7 +106,7 @@ Partial Module MatrixAnalysis
         For disk As Integer = 0 To CInt(Dimension - 1L)
             ' The scan covers only the length every disk has, so each block read exists on all
             ' images.
-            MinMetric = Math.Min(MinMetric, Numerics.AlignDown(Records(disk).GetLength(), 33554432L))
+            ScanLength = Math.Min(ScanLength, Numerics.AlignDown(Records(disk).GetLength(), 33554432L))
             counts = New List(Of Long)
             For bucket As Integer = 0 To 2047
                 counts.Add(0L)
@@ -118,15 +118,15 @@ Partial Module MatrixAnalysis
 
         IsReady = True
         pending = New RangeSet()
-        ' This is the index of the last whole block. A MinMetric of 96 MiB gives blocks 0 to 2.
-        lastBlock = MinMetric \ 33554432L - 1L
-        pending.AddRange(0L, MinMetric)
+        ' This is the index of the last whole block. A ScanLength of 96 MiB gives blocks 0 to 2.
+        lastBlock = ScanLength \ 33554432L - 1L
+        pending.AddRange(0L, ScanLength)
         report = New ReportWriter(Resources.GetString(378692142))
 
         Do While pending.GetCardinality() <> 0L
             ' Blocks are picked at random while more than half remain. After that most random
             ' picks would miss, so the first pending bound is taken instead.
-            If pending.GetCardinality() > MinMetric \ 2L Then
+            If pending.GetCardinality() > ScanLength \ 2L Then
                 Do
                     CurrentBase = AppUtil.RandomLong(lastBlock) * 33554432L
                 Loop Until pending.Contains(CurrentBase)
@@ -193,7 +193,7 @@ Partial Module MatrixAnalysis
             End SyncLock
 
             Progress += 33554432L
-            report.UpdateProgress(Progress, MinMetric, String.Empty)
+            report.UpdateProgress(Progress, ScanLength, String.Empty)
         Loop
 
         report.Complete()
@@ -229,8 +229,8 @@ Partial Module MatrixAnalysis
         Logger.Log(Resources.GetString(378692210))
         For disk As Integer = 0 To CInt(Dimension - 1L)
             ' This logs the sectors in the scanned length that the row total does not count. A
-            ' MinMetric of 1 GiB gives 2097152 sectors.
-            Logger.Log(Resources.GetString(378692225), disk, MinMetric \ 512L - mRowTotals(disk))
+            ' ScanLength of 1 GiB gives 2097152 sectors.
+            Logger.Log(Resources.GetString(378692225), disk, ScanLength \ 512L - mRowTotals(disk))
         Next
     End Sub
 

@@ -25,7 +25,7 @@ Public Class AnalysisTests
                                 End Sub)
         Assert.All(peaks, Sub(bucket) Assert.Equal(0, bucket Mod 128))
         Assert.Equal({Tuple.Create(0L, 1L), Tuple.Create(0L, 2L), Tuple.Create(1L, 0L)}, targets)
-        Assert.Equal(MatrixAnalysis.MinMetric, progress)
+        Assert.Equal(MatrixAnalysis.ScanLength, progress)
         ' Each drive has two buttons, two labels and a check box above the spectrum.
         Assert.Equal(3 * 5 + 1, controls)
     End Sub
