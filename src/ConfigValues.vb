@@ -1,15 +1,14 @@
 Module ConfigValues
-    Friend Function GetIntValue() As Integer
-        ' Settings return Object, so CInt converts; non-numeric stored text throws.
-        Return CInt(My.Settings.Item("NumberOfEnclosures"))
+    Friend Function GetNumberOfEnclosures() As Integer
+        Return My.Settings.NumberOfEnclosures
     End Function
 
-    Friend Function GetFirstStringValue() As String
-        Return CStr(My.Settings.Item("MfgDefOverride"))
+    Friend Function GetMfgDefOverride() As String
+        Return My.Settings.MfgDefOverride
     End Function
 
-    Friend Function GetSecondStringValue() As String
-        Return CStr(My.Settings.Item("FwDefOverride"))
+    Friend Function GetFwDefOverride() As String
+        Return My.Settings.FwDefOverride
     End Function
 
 End Module

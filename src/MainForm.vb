@@ -83,7 +83,7 @@ Partial Public NotInheritable Class MainForm
     End Sub
 
     Private Sub MainForm_Load(sender As Object, e As EventArgs) Handles Me.Load
-        Me.Text = "RaidAnalyzer " & CStr(ConfigValues.GetIntValue())
+        Me.Text = "RaidAnalyzer " & CStr(ConfigValues.GetNumberOfEnclosures())
         Me.Icon = AppUtil.GetApplicationIcon()
 
         ' Intervalle initialisieren.
