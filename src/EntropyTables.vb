@@ -33,140 +33,135 @@ Friend Module EntropyTables
     Friend Sub InitTables()
         histograms = New Integer(AppUtil.WorkerCount - 1)() {}
         neighbourBuffers = New Integer(AppUtil.WorkerCount - 1)() {}
-        For num1 = 0 To AppUtil.WorkerCount - 1
-            histograms(num1) = New Integer(255) {}
-            neighbourBuffers(num1) = New Integer(299) {}
+        For worker = 0 To AppUtil.WorkerCount - 1
+            histograms(worker) = New Integer(255) {}
+            neighbourBuffers(worker) = New Integer(299) {}
         Next
     End Sub
 
     Private Sub ComputeColumnEntropy(ByVal column As Integer, ByVal worker As Integer)
         Dim row As Integer
-        Dim currentRow As Integer()
+        Dim histogram As Integer()
         Dim otherRow As Integer
-        Dim noOfBytes As Integer
+        Dim offset As Integer
         Dim byteIndex As Integer
-        Dim bitOrdercounter As Integer
-        Dim aIndex As Integer
-        Dim replyCounter As Integer
-        Dim totalMatchingBytes As Integer
+        Dim byteValue As Integer
+        Dim blockStart As Integer
+        Dim entropy As Integer
+        Dim matching As Integer
 
         For row = 0 To CInt(MatrixAnalysis.Dimension - 1)
-            currentRow = histograms(worker)
-            Array.Clear(currentRow, 0, currentRow.Length)
+            histogram = histograms(worker)
+            Array.Clear(histogram, 0, histogram.Length)
             ' CInt throws once the byte offset passes Integer.MaxValue, which happens from row 64.
-            aIndex = CInt((row * 65536L + column) * 512L)
-            Dim total As Integer = aIndex + 512
-            Dim totalSum As Integer = aIndex
-            For byteIndex = totalSum To total - 1
-                currentRow(blockData(byteIndex)) += 1
+            blockStart = CInt((row * 65536L + column) * 512L)
+            For byteIndex = blockStart To blockStart + 511
+                histogram(blockData(byteIndex)) += 1
             Next
             ' All-zero blocks count as neither non-empty nor duplicate. Each pair is compared
             ' once, lower row first, into duplicateCounts(row × Dimension + otherRow). Columns run
             ' in parallel, so the counters use Interlocked.
-            If currentRow(0) <> 512 Then
+            If histogram(0) <> 512 Then
                 Interlocked.Increment(nonEmptyCounts(row))
                 For otherRow = row + 1 To CInt(MatrixAnalysis.Dimension - 1)
-                    totalMatchingBytes = 1
-                    Dim zLen As Integer = CInt((otherRow * 65536L + column) * 512L)
-                    noOfBytes = 0
+                    matching = 1
+                    Dim otherStart As Integer = CInt((otherRow * 65536L + column) * 512L)
+                    offset = 0
                     Do
-                        If blockData(aIndex + noOfBytes) <> blockData(zLen + noOfBytes) Then
-                            totalMatchingBytes = 0
+                        If blockData(blockStart + offset) <> blockData(otherStart + offset) Then
+                            matching = 0
                             Exit Do
                         End If
-                        noOfBytes += 1
-                    Loop While noOfBytes <= 511
-                    If totalMatchingBytes <> 0 Then
+                        offset += 1
+                    Loop While offset <= 511
+                    If matching <> 0 Then
                         Interlocked.Increment(duplicateCounts(CInt(row * MatrixAnalysis.Dimension + otherRow)))
                     End If
                 Next
             End If
-            replyCounter = 0
-            bitOrdercounter = 0
+            entropy = 0
+            byteValue = 0
             Do
-                replyCounter += entropyTerms(currentRow(bitOrdercounter))
-                bitOrdercounter += 1
-            Loop While bitOrdercounter <= 255
-            entropyValues(CInt(row * 65536L + column)) = replyCounter
+                entropy += entropyTerms(histogram(byteValue))
+                byteValue += 1
+            Loop While byteValue <= 255
+            entropyValues(CInt(row * 65536L + column)) = entropy
         Next
     End Sub
 
     Private Sub ComputeNeighbourMatches(ByVal column As Integer, ByVal worker As Integer)
-        Dim totalColumns As Integer
+        Dim matchIndex As Integer
         Dim otherRow As Integer
         Dim row As Integer
         Dim candidate As Integer
         Dim bit As Integer
         Dim candidate2 As Integer
-        Dim rowLimit As Integer()
-        Dim numIn As Integer
-        Dim sum As Integer
-        Dim aValue As Integer
-        Dim perRowId As Integer
-        Dim a As Integer
-        Dim rowPerbit As Integer
-        Dim nextPerBit As Integer
-        Dim aPlusBit As Integer
-        Dim aPlusBitValue As Integer
+        Dim neighbours As Integer()
+        Dim bestDistance As Integer
+        Dim hasEmpty As Integer
+        Dim bestCode As Integer
+        Dim earlierColumn As Integer
+        Dim entropy As Integer
+        Dim earlierEntropy As Integer
+        Dim nextEntropy As Integer
+        Dim distance As Integer
+        Dim nextDistance As Integer
 
         For row = 0 To CInt(MatrixAnalysis.Dimension - 1)
             bit = 0
             Do
-                totalColumns = 0
                 ' matchTable has 12 entries per block, one per span 1, 2, 4 … 2048; 786432 = 65536
                 ' × 12.
-                totalColumns = CInt(totalColumns + 786432L * row)
-                totalColumns = CInt(totalColumns + column * 12L)
-                totalColumns = totalColumns + bit
+                matchIndex = CInt(786432L * row + column * 12L + bit)
                 ' 255 means no match. It is kept when the earlier column falls below 0 or any
                 ' compared block has entropy 0.
-                matchTable(totalColumns) = 255
+                matchTable(matchIndex) = 255
                 Dim span As Integer = 1 << bit
                 ' Compares against the blocks at column - span + 1 and column + 1 in every row;
                 ' column 10 with span 4 uses columns 7 and 11. column must stay below 65535 so
                 ' that column + 1 stays in the same row.
-                perRowId = column - span + 1
-                Dim totalUniqueColumns As Integer = column + 1
-                If perRowId >= 0 Then
-                    rowLimit = neighbourBuffers(worker)
-                    a = entropyValues(CInt(row * 65536L + column))
-                    sum = 0
+                earlierColumn = column - span + 1
+                Dim nextColumn As Integer = column + 1
+                If earlierColumn >= 0 Then
+                    neighbours = neighbourBuffers(worker)
+                    entropy = entropyValues(CInt(row * 65536L + column))
+                    hasEmpty = 0
                     For otherRow = 0 To CInt(MatrixAnalysis.Dimension - 1)
-                        rowPerbit = entropyValues(CInt(perRowId + otherRow * 65536L))
-                        nextPerBit = entropyValues(CInt(totalUniqueColumns + otherRow * 65536L))
-                        rowLimit(otherRow) = rowPerbit
-                        rowLimit(CInt(otherRow + MatrixAnalysis.Dimension)) = nextPerBit
-                        If rowPerbit = 0 Then
-                            sum = 1
+                        earlierEntropy = entropyValues(CInt(earlierColumn + otherRow * 65536L))
+                        nextEntropy = entropyValues(CInt(nextColumn + otherRow * 65536L))
+                        neighbours(otherRow) = earlierEntropy
+                        neighbours(CInt(otherRow + MatrixAnalysis.Dimension)) = nextEntropy
+                        If earlierEntropy = 0 Then
+                            hasEmpty = 1
                         End If
-                        If nextPerBit = 0 Then
-                            sum = 1
+                        If nextEntropy = 0 Then
+                            hasEmpty = 1
                         End If
                     Next
-                    If sum = 0 Then
-                        aValue = 255
-                        numIn = 1000000000
+                    If hasEmpty = 0 Then
+                        bestCode = 255
+                        bestDistance = 1000000000
                         ' Picks the block with the closest entropy. Other rows at the earlier
                         ' column are coded by row number; every row at column + 1 is coded as row
                         ' + 100. The codes stay distinct only while Dimension ≤ 100. Ties keep the
                         ' earlier pick.
                         For candidate = 0 To CInt(MatrixAnalysis.Dimension - 1)
                             If row <> candidate Then
-                                aPlusBit = Math.Abs(rowLimit(candidate) - a)
-                                If aPlusBit < numIn Then
-                                    numIn = aPlusBit
-                                    aValue = candidate
+                                distance = Math.Abs(neighbours(candidate) - entropy)
+                                If distance < bestDistance Then
+                                    bestDistance = distance
+                                    bestCode = candidate
                                 End If
                             End If
                         Next
                         For candidate2 = 0 To CInt(MatrixAnalysis.Dimension - 1)
-                            aPlusBitValue = Math.Abs(rowLimit(CInt(candidate2 + MatrixAnalysis.Dimension)) - a)
-                            If aPlusBitValue < numIn Then
-                                numIn = aPlusBitValue
-                                aValue = candidate2 + 100
+                            nextDistance = Math.Abs(neighbours(CInt(candidate2 + MatrixAnalysis.Dimension)) - entropy)
+                            If nextDistance < bestDistance Then
+                                bestDistance = nextDistance
+                                bestCode = candidate2 + 100
                             End If
                         Next
-                        matchTable(totalColumns) = CByte(aValue)
+                        matchTable(matchIndex) = CByte(bestCode)
                     End If
                 End If
                 bit += 1
