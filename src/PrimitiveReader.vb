@@ -9,13 +9,13 @@ Friend NotInheritable Class PrimitiveReader
     Private decoder As Text.Decoder
     Private byteBuffer As Byte()
     Private charBuffer As Char()
-    Private charBuffer2 As Char()
+    Private singleChar As Char()
     Private maxCharsPerBuffer As Integer
     Private isUnicode As Boolean
     Private isFastStream As Boolean
-    Private bytes16() As Byte
-    Private baseStream As IO.MemoryStream
-    Private baseReader As IO.BinaryReader
+    Private scratchBytes() As Byte
+    Private scratchStream As IO.MemoryStream
+    Private scratchReader As IO.BinaryReader
 
     Public Sub New(ByVal stream As IO.Stream)
         Me.New(stream, New Text.UTF8Encoding())
@@ -74,7 +74,7 @@ Friend NotInheritable Class PrimitiveReader
         dataBuffer = Nothing
         decoder = Nothing
         byteBuffer = Nothing
-        charBuffer2 = Nothing
+        singleChar = Nothing
         charBuffer = Nothing
     End Sub
 
@@ -267,22 +267,21 @@ Friend NotInheritable Class PrimitiveReader
     End Function
 
     Private Function InternalReadOneChar() As Integer
-        Dim num As Integer = 0
+        Dim charCount As Integer = 0
         Dim byteCount As Integer = 0
-        Dim currentPosition As Long
-        currentPosition = 0L
+        Dim currentPosition As Long = 0L
         If currentStream.CanSeek Then
             currentPosition = currentStream.Position
         End If
         If byteBuffer Is Nothing Then
             byteBuffer = New Byte(127) {}
         End If
-        If charBuffer2 Is Nothing Then
-            charBuffer2 = New Char(0) {}
+        If singleChar Is Nothing Then
+            singleChar = New Char(0) {}
         End If
         ' Feeds one byte per pass (two for Unicode) until the decoder completes a character, so a
         ' multi-byte UTF-8 character takes several passes.
-        Do While num = 0
+        Do While charCount = 0
             If isUnicode Then
                 byteCount = 2
             Else
@@ -306,8 +305,8 @@ Friend NotInheritable Class PrimitiveReader
                 Return -1
             End If
             Try
-                num = decoder.GetChars(byteBuffer, 0, byteCount, charBuffer2,
-                                       0)
+                charCount = decoder.GetChars(byteBuffer, 0, byteCount, singleChar,
+                                             0)
             Catch
                 ' On a decode error, the distance back to the position saved on entry is passed to
                 ' Seek before the exception is rethrown.
@@ -318,10 +317,10 @@ Friend NotInheritable Class PrimitiveReader
                 Throw
             End Try
         Loop
-        If num = 0 Then
+        If charCount = 0 Then
             Return -1
         End If
-        Return AscW(charBuffer2(0))
+        Return AscW(singleChar(0))
     End Function
 
     Public Function ReadChars(ByVal count As Int32) As Char()
@@ -406,40 +405,40 @@ Friend NotInheritable Class PrimitiveReader
     Private Sub FillBuffer(ByVal numBytes As Integer)
         EnsureOpen()
         Dim offset As Integer = 0
-        Dim num2 As Integer = 0
+        Dim read As Integer = 0
         If numBytes = 1 Then
-            num2 = currentStream.ReadByte()
-            If num2 = -1 Then
+            read = currentStream.ReadByte()
+            If read = -1 Then
                 Throw New Exception()
             End If
-            dataBuffer(0) = CByte(num2)
+            dataBuffer(0) = CByte(read)
         Else
             Do
-                num2 = currentStream.Read(dataBuffer, offset,
+                read = currentStream.Read(dataBuffer, offset,
                     numBytes - offset)
-                If num2 = 0 Then
+                If read = 0 Then
                     Throw New Exception()
                 End If
-                offset += num2
+                offset += read
             Loop While offset < numBytes
         End If
     End Sub
 
     Friend Function Read7BitEncodedInt() As Integer
-        Dim num As Integer = 0
-        Dim num2 As Integer = 0
-        Dim num4 As Byte
+        Dim result As Integer = 0
+        Dim shift As Integer = 0
+        Dim nextByte As Byte
         Do
             ' Each byte carries seven bits, low bits first, and a set high bit means more bytes
             ' follow. At most five bytes are read. Bytes &H96 &H01 give 22 + 128 = 150.
-            If num2 = 35 Then
+            If shift = 35 Then
                 Throw New FormatException()
             End If
-            num4 = ReadByte()
-            num = num Or ((CInt(num4) And &H7F) << num2)
-            num2 += 7
-        Loop While (num4 And &H80) <> 0
-        Return num
+            nextByte = ReadByte()
+            result = result Or ((CInt(nextByte) And &H7F) << shift)
+            shift += 7
+        Loop While (nextByte And &H80) <> 0
+        Return result
     End Function
 
     Public Function ReadInt32() As Integer
@@ -498,64 +497,59 @@ Friend NotInheritable Class PrimitiveReader
     Private Function GetScratchBytes() As Byte()
         ' One 16-byte scratch array per reader, reused and overwritten by each floating-point or
         ' decimal read.
-        Dim bytes As Byte() = bytes16
-        If bytes Is Nothing Then
-            bytes = New Byte(15) {}
-            bytes16 = bytes
+        If scratchBytes Is Nothing Then
+            scratchBytes = New Byte(15) {}
         End If
-        Return bytes
+        Return scratchBytes
     End Function
 
     Public Function ReadSingle() As Single
         FillBuffer(4)
-        Dim num As Byte() = dataBuffer
         Dim bytes As Byte() = GetScratchBytes()
         ' Stream bytes 0..3 go to scratch positions 3, 2, 0, 1 before BinaryReader decodes them.
-        bytes(1) = num(3)
-        bytes(0) = num(2)
-        bytes(2) = num(1)
-        bytes(3) = num(0)
+        bytes(1) = dataBuffer(3)
+        bytes(0) = dataBuffer(2)
+        bytes(2) = dataBuffer(1)
+        bytes(3) = dataBuffer(0)
         Return GetScratchReader(bytes).ReadSingle()
     End Function
 
     Public Function ReadDouble() As Double
         FillBuffer(8)
-        Dim num As Byte() = dataBuffer
         Dim bytes As Byte() = GetScratchBytes()
         ' Stream bytes 0..7 go to scratch positions 6, 1, 2, 4, 5, 3, 0, 7.
-        bytes(5) = num(4)
-        bytes(1) = num(1)
-        bytes(0) = num(6)
-        bytes(7) = num(7)
-        bytes(4) = num(3)
-        bytes(2) = num(2)
-        bytes(3) = num(5)
-        bytes(6) = num(0)
+        bytes(5) = dataBuffer(4)
+        bytes(1) = dataBuffer(1)
+        bytes(0) = dataBuffer(6)
+        bytes(7) = dataBuffer(7)
+        bytes(4) = dataBuffer(3)
+        bytes(2) = dataBuffer(2)
+        bytes(3) = dataBuffer(5)
+        bytes(6) = dataBuffer(0)
         Return GetScratchReader(bytes).ReadDouble()
     End Function
 
     Public Function ReadDecimal() As Decimal
         FillBuffer(16)
-        Dim num As Byte() = dataBuffer
         Dim bytes As Byte() = GetScratchBytes()
         ' Shuffles the 16 stream bytes into the lo, mid, hi, flags layout that DecimalFromBytes
         ' expects.
-        bytes(8) = num(12)
-        bytes(1) = num(11)
-        bytes(6) = num(1)
-        bytes(0) = num(7)
-        bytes(14) = num(8)
-        bytes(13) = num(0)
-        bytes(7) = num(3)
-        bytes(3) = num(13)
-        bytes(9) = num(14)
-        bytes(5) = num(4)
-        bytes(12) = num(10)
-        bytes(4) = num(15)
-        bytes(10) = num(5)
-        bytes(2) = num(2)
-        bytes(11) = num(9)
-        bytes(15) = num(6)
+        bytes(8) = dataBuffer(12)
+        bytes(1) = dataBuffer(11)
+        bytes(6) = dataBuffer(1)
+        bytes(0) = dataBuffer(7)
+        bytes(14) = dataBuffer(8)
+        bytes(13) = dataBuffer(0)
+        bytes(7) = dataBuffer(3)
+        bytes(3) = dataBuffer(13)
+        bytes(9) = dataBuffer(14)
+        bytes(5) = dataBuffer(4)
+        bytes(12) = dataBuffer(10)
+        bytes(4) = dataBuffer(15)
+        bytes(10) = dataBuffer(5)
+        bytes(2) = dataBuffer(2)
+        bytes(11) = dataBuffer(9)
+        bytes(15) = dataBuffer(6)
         Return DecimalFromBytes(bytes)
     End Function
 
@@ -563,13 +557,9 @@ Friend NotInheritable Class PrimitiveReader
         ' One MemoryStream and BinaryReader are reused. All 16 scratch bytes are written from
         ' position 0 each time, growing the stream past its initial 8 bytes. The stream is then
         ' rewound, and only the first 4 or 8 bytes are read.
-        Dim scratchStream As IO.MemoryStream = Me.baseStream
-        Dim scratchReader As IO.BinaryReader = Me.baseReader
         If scratchStream Is Nothing Then
             scratchStream = New IO.MemoryStream(8)
-            Me.baseStream = scratchStream
             scratchReader = New IO.BinaryReader(scratchStream)
-            Me.baseReader = scratchReader
         Else
             scratchReader.BaseStream.Position = 0L
         End If
