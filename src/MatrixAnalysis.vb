@@ -55,13 +55,11 @@ Partial Module MatrixAnalysis
         Dim totalSamples As Long
         Dim lastValues As List(Of Double)
         Dim diskIndices As List(Of Object)
-        Dim value As Long
         Dim workItems As List(Of Object)
         Dim report As ReportWriter
         Dim counts As List(Of Long)
         Dim lastBlock As Long
         Dim previousBase As Long = -1L
-        Dim ratio As Double
         Dim startTime As DateTime = Now
 
         EntropyTables.InitTables()
@@ -157,9 +155,7 @@ Partial Module MatrixAnalysis
                 For pos As Integer = CInt(i * 65536L + 1L) To CInt((i + 1) * 65536L - 1L)
                     ' i times 65536 is a multiple of 2048, so the bucket is the sector index
                     ' within the block mod 2048. Sector 2049 lands in bucket 1.
-                    value = histogram(pos Mod histogram.Count)
-                    value += Math.Abs(mSectorValues(pos) - mSectorValues(pos - 1))
-                    histogram(pos Mod histogram.Count) = value
+                    histogram(pos Mod histogram.Count) += Math.Abs(mSectorValues(pos) - mSectorValues(pos - 1))
                 Next
                 lastValues(i) = mSectorValues(CInt((i + 1) * 65536L - 1L))
             Next
@@ -186,8 +182,7 @@ Partial Module MatrixAnalysis
                     For col As Integer = 0 To CInt(Dimension - 1L)
                         ' Long divided with / gives a Double, so a zero row total yields NaN or
                         ' Infinity rather than an exception.
-                        ratio = mPairCounts(CInt(row * Dimension + col)) / mRowTotals(row)
-                        Ratios(row, col) = ratio
+                        Ratios(row, col) = mPairCounts(CInt(row * Dimension + col)) / mRowTotals(row)
                     Next
                 Next
             End SyncLock

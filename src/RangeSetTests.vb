@@ -421,12 +421,10 @@ Module RangeSetTests
         Default Public Property Item(ByVal key As TKey) As TValue Implements IDictionary(Of TKey, TValue).Item
             Get
                 If key Is Nothing Then Throw New ArgumentNullException
-                Dim result As TValue, found As TValue = Nothing
-                found = Nothing
+                Dim found As TValue = Nothing
                 For i As Integer = 0 To _partitions.Count - 1
                     If _partitions(i).TryGetValue(key, found) Then
-                        result = found
-                        Return result
+                        Return found
                     End If
                 Next
                 Throw New KeyNotFoundException
