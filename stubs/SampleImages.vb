@@ -50,20 +50,20 @@ Friend Module SampleImages
     End Function
 
     ''' <summary>
-    ''' Fills count sectors from logical sector first. A sector's bytes take about kf values, and
-    ''' kf runs from 128 down to 4 and back every 4096 sectors.
+    ''' Fills count sectors from logical sector first. A sector's bytes take about spread values,
+    ''' and spread runs from 128 down to 4 and back every 4096 sectors.
     ''' </summary>
     Private Sub FillUnit(ByVal first As Long, ByVal count As Integer, ByVal buffer As Byte())
         For s As Integer = 0 To count - 1
             Dim sector As Long = first + s
-            Dim kf As Double = 4 + 124 * Math.Abs((sector Mod 4096) / 2048.0 - 1)
+            Dim spread As Double = 4 + 124 * Math.Abs((sector Mod 4096) / 2048.0 - 1)
             Dim offset As Long = sector * 37 Mod 256
             For p As Integer = 0 To 511
                 Dim x As Long = (sector * 2654435761L + p * 40503L + 12345L) And &HFFFFFFFFL
                 x = x Xor (x >> 13)
                 x = (x * &H5BD1E995L) And &HFFFFFFFFL
                 x = x Xor (x >> 15)
-                buffer(s * 512 + p) = CByte((offset + CLng(Math.Floor(x / 4294967296.0 * kf))) Mod 256)
+                buffer(s * 512 + p) = CByte((offset + CLng(Math.Floor(x / 4294967296.0 * spread))) Mod 256)
             Next
         Next
     End Sub
